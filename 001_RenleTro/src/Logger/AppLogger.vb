@@ -70,6 +70,7 @@ Namespace Logger
 
 		Protected Friend Overrides Function LogMessage(ByVal Timestamp As Date, ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
 			Try
+				System.Diagnostics.Debug.WriteLine(FormatMessage(Timestamp, Level, Fmt, Params))
 				Return 1
 			Catch ex As Exception
 			End Try
