@@ -69,13 +69,14 @@ Namespace System.Data.SqlServerCe
 
         ''' <summary>
         ''' As SQL Server Compact does, the database file must exist (SqlCeEngine.CreateDatabase).
+        ''' A lock held elsewhere is waited for one second, then the statement fails as busy.
         ''' </summary>
         Public Overrides Sub Open()
             Dim FileName As String = DataSource
             If Not IO.File.Exists(FileName) Then
                 Throw New SqlCeException(25046, "The database file cannot be found. Check the path to the database. [ Data Source = " & FileName & " ]")
             End If
-            mInner = New SqliteConnection("Data Source=" & FileName & ";Version=3;")
+            mInner = New SqliteConnection("Data Source=" & FileName & ";Version=3;Default Timeout=1;")
             Try
                 mInner.Open()
             Catch ex As SqliteException
