@@ -82,6 +82,7 @@ Namespace Data
 				Dim RetryCount As Integer = 0
 
 				Do
+					Retry = False
 					Try
 						RetryCount += 1
 						Dim sc As SqlCommand = mSqlConnection.CreateCommand
@@ -106,6 +107,7 @@ Namespace Data
 				Dim RetryCount As Integer = 0
 
 				Do
+					Retry = False
 					Try
 						RetryCount += 1
 						SqlCmd.CommandText = CmdText
