@@ -50,6 +50,7 @@ Module Program
             Ce.ExecuteNonQuery("CREATE TABLE Tag (Id int, Epc nvarchar(24), Seen datetime)")
         Next
         Ce.OpenDatabase("Data Source=" & SourceFile)
+        Console.WriteLine("SQL Server Compact database: {0}", SourceFile)
         RunStatements(AddressOf Ce.ExecuteNonQuery, AddressOf Ce.ExecuteCountQuery)
         Ce.CloseDatabase()
         Console.WriteLine("CopyTable: {0}", RenleTro.Data.Misc.CopyTable(New SqlCeConnection("Data Source=" & SourceFile), New SqlCeConnection("Data Source=" & CopyFile), "Tag"))
