@@ -133,7 +133,8 @@ Namespace RFID.EPCglobal.LLRP
         ''' <summary>
         ''' NonMatching False targets the tags that match (LLRP's Match bit 1), as every caller
         ''' that names the tag it wants passes. TagMask and TagData are cut or zero-padded to the
-        ''' bytes their bit counts fill.
+        ''' bytes their bit counts fill. A DataBitCount of 0 matches the data over the mask's
+        ''' length, as the rewrite and kill specs that pass it expect of their 96-bit match.
         ''' </summary>
         Public Sub New(ByVal MB As C1G2MemoryBank, ByVal NonMatching As Boolean, ByVal Pointer As UInt16,
                        ByVal MaskBitCount As UInt16, ByVal TagMask As Byte(), ByVal DataBitCount As UInt16, ByVal TagData As Byte())
@@ -143,6 +144,7 @@ Namespace RFID.EPCglobal.LLRP
             Me.Pointer = Pointer
             Me.MaskBitCount = MaskBitCount
             Me.TagMask = LLRPWriter.FitBits(MaskBitCount, TagMask)
+            If DataBitCount = 0 Then DataBitCount = MaskBitCount
             Me.DataBitCount = DataBitCount
             Me.TagData = LLRPWriter.FitBits(DataBitCount, TagData)
         End Sub
