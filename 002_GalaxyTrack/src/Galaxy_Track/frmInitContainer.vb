@@ -122,10 +122,10 @@ Public Class frmInitContainer
     Private Sub SetupRFIDReader()
         ' Motorola reader
         If Me.m_RFIDReader Is Nothing Then
-            Me.m_RFIDReader = New LLRPControl("MotoReader")
+            Me.m_RFIDReader = New LLRPControl("127.0.0.1")
         End If
         Me.m_RFIDReader.ClearAntennaConfiguration()
-        Me.m_RFIDReader.SetAntennaConfiguration(1, Global.Resources.SettingsModule.Settings2.MaximumPower, 3)
+        Me.m_RFIDReader.SetAntennaConfiguration(1, Global.Resources.SettingsModule.Settings.InitalPower, 3)
         ' These four handlers are removed in KillRFIDReader. This method is called once, from
         ' OnLoad, so each handler is attached only once.
         AddHandler Me.m_RFIDReader.ConnectionStatusChanged, AddressOf m_RFIDReader_ConnectionStatusChanged
@@ -254,7 +254,7 @@ Public Class frmInitContainer
                 Me.BeginInvoke(New LLRPControl.RFIDTagsReadDelegate(AddressOf m_RFIDReader_RFIDTagsRead), reader, lTags)
             Else
                 ' An empty tag list makes lTags(0) throw. The Catch below logs that as critical.
-                AppLogger.LogMsg(LogLevel.Information, "Tags inventoried {0}", lTags(0).Epc.ToString)
+                AppLogger.LogMsg(LogLevel.Information, "Tags inventoried {0}", lTags(0).EPCTag.ToString)
             End If
 
         Catch ex As Exception
@@ -401,7 +401,7 @@ Public Class frmInitContainer
         ' the configuration screen takes effect. The menu was disabled above, so the settings
         ' cannot change while a write is pending.
         Me.m_RFIDReader.ClearAntennaConfiguration()
-        Me.m_RFIDReader.SetAntennaConfiguration(1, Global.Resources.SettingsModule.Settings2.MaximumPower, 3)
+        Me.m_RFIDReader.SetAntennaConfiguration(1, Global.Resources.SettingsModule.Settings.InitalPower, 3)
         Me.m_RFIDReader.StartWriteTag(1, 60, Me.mEPCEncoding)
 
     End Sub

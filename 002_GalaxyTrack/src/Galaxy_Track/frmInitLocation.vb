@@ -109,11 +109,11 @@ Public Class frmInitLocation
 
     Private Sub setupReaderControl()
         If Me.m_LLRPControl_ Is Nothing Then
-            Me.m_LLRPControl_ = New LLRPControl("setupReaderControl")
+            Me.m_LLRPControl_ = New LLRPControl("127.0.0.1")
         End If
 
         m_LLRPControl_.ClearAntennaConfiguration()
-        m_LLRPControl_.SetAntennaConfiguration(1, SettingsModule.Settings.OperatingMode, 100)
+        m_LLRPControl_.SetAntennaConfiguration(1, SettingsModule.Settings.InitalPower, 100)
         'start the control.
 
         AddHandler Me.m_LLRPControl_.ConnectionStatusChanged, AddressOf Me.OnReaderConnectionStatusChanged
@@ -310,9 +310,9 @@ Public Class frmInitLocation
         ' The antenna is set up again before every write, with the same values as
         ' setupReaderControl.
         Me.m_LLRPControl_.ClearAntennaConfiguration()
-        Me.m_LLRPControl_.SetAntennaConfiguration(1, SettingsModule.Settings.OperatingMode, 100)
+        Me.m_LLRPControl_.SetAntennaConfiguration(1, SettingsModule.Settings.InitalPower, 100)
 
-        Me.m_LLRPControl_.StartWriteTag(REQUIRED_TID_RAM_WORD_COUNT, Desired_EPC_LEN, Me.m_EpcToWrite)
+        Me.m_LLRPControl_.StartWriteTag(1, Desired_EPC_LEN, Me.m_EpcToWrite)
     End Sub
 
     Private Sub cboLocations_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LocationsCombo.SelectedIndexChanged

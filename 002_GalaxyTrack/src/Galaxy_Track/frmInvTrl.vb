@@ -66,7 +66,7 @@ Public Class frmInvTrl
 
         ' The parsed array replaces the declared one. It must have at least MaxAntennaSupported /
         ' 2 entries, because the antenna loops index it up to that bound.
-        mg_Antennas = CodeHelper.ParseBitString(SettingsModule.Settings.gc_ContainerAntennaPorts)
+        mg_Antennas = CodeHelper.ParseBitString(SettingsModule.Settings.AntennaData)
 
         m_InventoryObj = New TrailerInv
 
@@ -117,7 +117,7 @@ Public Class frmInvTrl
 
     Private Sub InitRfidSdkDevice()
 
-        If m_RfidDev Is Nothing Then m_RfidDev = New LLRPControl("Galaxy_Track.RfidControl")
+        If m_RfidDev Is Nothing Then m_RfidDev = New LLRPControl("127.0.0.1")
 
         m_RfidDev.ClearAntennaConfiguration()
 
@@ -125,7 +125,7 @@ Public Class frmInvTrl
 
             If mg_Antennas(iAnt) = True Then
                 ' Array index 0 maps to antenna port 1.
-                m_RfidDev.SetAntennaConfiguration(iAnt + 1, SettingsModule.Settings.gc_InventoryCtrlMode, AntennaState.enable)
+                m_RfidDev.SetAntennaConfiguration(iAnt + 1, SettingsModule.Settings.InventoryPower, AntennaState.enable)
             End If
 
         Next
@@ -178,12 +178,12 @@ Public Class frmInvTrl
                 For iAnt As Integer = 0 To AppState.MaxAntennaSupported / 2 - 1
 
                     If mg_Antennas(iAnt) = True Then
-                        m_RfidDev.SetAntennaConfiguration(iAnt + 1, SettingsModule.Settings.gc_InventoryCtrlMode, AntennaState.enable)
+                        m_RfidDev.SetAntennaConfiguration(iAnt + 1, SettingsModule.Settings.InventoryPower, AntennaState.enable)
                     End If
 
                 Next
 
-                m_RfidDev.StartReadTag()
+                m_RfidDev.StartReadTag(0)
 
             Case TriggerState.Released ' Stop reading
 

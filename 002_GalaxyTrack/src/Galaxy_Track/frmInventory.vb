@@ -67,7 +67,7 @@ Public Class frmInventory
 
         ' The parsed result must have at least four entries, because the antenna loops index 0 to
         ' 3.
-        mAntennaConfig = CodeHelper.ParseBitString(SettingsModule.Settings.AntennaConfiguration)
+        mAntennaConfig = CodeHelper.ParseBitString(SettingsModule.Settings.AntennaData)
         mLocationInventory = New LocationInventory
 
         CountLabel.Text = "None Found"
@@ -124,7 +124,7 @@ Public Class frmInventory
     Private Sub StartLLRPReader()
         'Create instance of LLRPControl
         If mLLRPControl Is Nothing Then
-            mLLRPControl = New LLRPControl("RFID3 Reader")
+            mLLRPControl = New LLRPControl("127.0.0.1")
         End If
 
         mLLRPControl.ClearAntennaConfiguration()

@@ -8,6 +8,7 @@ Public Class frmMain
 
     'The main entry point for the application.
     Shared Sub Main()
+        Global.Resources.SettingsModule.Settings.Load()
         ' Runs the default instance of this form, so closing it ends the application.
         System.Windows.Forms.Application.Run(My.Forms.frmMain)
 

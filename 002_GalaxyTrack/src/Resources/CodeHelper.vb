@@ -11,12 +11,15 @@ Friend Module CodeHelper
     Public Const WildcardChar As Char = "X"c '(2)big 'X'
     Public Const SeparatorChar As Char = "-"c '(3)dash
     Public Const BitsPerGroup As Integer = 2 'The first two characters.
+    Public Const CaseIndexCount As Integer = 4 'ParseBitString's result: frmInventory reads four entries.
 
     Friend Enum CodeVersion As Integer
         None
         Version0
         Version1
         Version2
+        Level1 'frmInitLocation's site locations.
+        Level2 'frmInitLocation's truck / van locations.
     End Enum
     ''' <summary>
     ''' A code is a version digit, a space and exactly 28 printable ASCII characters, 30 in all;

@@ -1,7 +1,6 @@
-Namespace Resources
+Namespace My
 
-    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
-    Friend Module MyProject
+    Partial Friend Module MyProject
         '''<summary>
         ''' Returns the Application object.
         '''</summary>

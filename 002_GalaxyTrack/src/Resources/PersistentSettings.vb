@@ -19,6 +19,11 @@ Friend NotInheritable Class PersistentSettings
     Private _lastFolder As String = StringResources.GetString(475)
     Private _widthRatio As Double = DefaultMargin
     Private _heightRatio As Double = DefaultPadding
+    ' The reader settings frmConfig edits, kept in a file of their own; first-start defaults.
+    Private _readerFilePath As String
+    Private _antennaData As String = "X---"
+    Private _inventoryPower As Double = 30.0R
+    Private _initalPower As Double = 30.0R
     ''' <summary>
     ''' Created when the type is first used. Instances made with New use the same file path.
     ''' </summary>
@@ -37,6 +42,7 @@ Friend NotInheritable Class PersistentSettings
         _appDataDirectory = My.Application.PersistentAppDataDirectory
         ' For example, an assembly named Tracker uses Tracker_Global.xml.
         _settingsFilePath = IO.Path.Combine(_appDataDirectory, My.Application.Info.AssemblyName & "_Global.xml")
+        _readerFilePath = IO.Path.Combine(_appDataDirectory, My.Application.Info.AssemblyName & "_Reader.xml")
     End Sub
 
     Public ReadOnly Property RootElementName() As String
@@ -108,6 +114,85 @@ Friend NotInheritable Class PersistentSettings
     End Property
 
     ''' <summary>
+    ''' The enabled antennas as CodeHelper.ToBitString gives them ("X---" is antenna 1 alone).
+    ''' </summary>
+    Public Property AntennaData() As String
+        Get
+            Return _antennaData
+        End Get
+        Set(ByVal Value As String)
+            _antennaData = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Transmit power in dBm for reading an inventory.
+    ''' </summary>
+    Public Property InventoryPower() As Double
+        Get
+            Return _inventoryPower
+        End Get
+        Set(ByVal Value As Double)
+            _inventoryPower = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Transmit power in dBm for writing tags.
+    ''' </summary>
+    Public Property InitalPower() As Double
+        Get
+            Return _initalPower
+        End Get
+        Set(ByVal Value As Double)
+            _initalPower = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Writes the three reader settings to their own plain XML file beside the global one; False
+    ''' when the file cannot be written.
+    ''' </summary>
+    Public Function SaveReaderDataToFile() As Boolean
+        Try
+            If Not IO.Directory.Exists(_appDataDirectory) Then IO.Directory.CreateDirectory(_appDataDirectory)
+            Dim writer As New XmlTextWriter(_readerFilePath, Encoding.UTF8)
+            writer.Formatting = Formatting.Indented
+            writer.WriteStartDocument()
+            writer.WriteStartElement("ReaderData")
+            writer.WriteElementString("AntennaData", _antennaData)
+            writer.WriteElementString("InventoryPower", _inventoryPower.ToString(Globalization.CultureInfo.InvariantCulture))
+            writer.WriteElementString("InitalPower", _initalPower.ToString(Globalization.CultureInfo.InvariantCulture))
+            writer.WriteEndElement()
+            writer.WriteEndDocument()
+            writer.Close()
+            Return True
+        Catch ex As Exception
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' A missing or unreadable file keeps the values as they are.
+    ''' </summary>
+    Private Sub LoadReaderData()
+        Try
+            If IO.File.Exists(_readerFilePath) Then
+                Dim document As New XmlDocument
+                document.Load(_readerFilePath)
+                Dim root As XmlElement = document("ReaderData")
+                Dim antennaData As String = root("AntennaData").InnerText
+                Dim inventoryPower As Double = Double.Parse(root("InventoryPower").InnerText, Globalization.CultureInfo.InvariantCulture)
+                Dim initalPower As Double = Double.Parse(root("InitalPower").InnerText, Globalization.CultureInfo.InvariantCulture)
+                _antennaData = antennaData
+                _inventoryPower = inventoryPower
+                _initalPower = initalPower
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The write goes to a temp file first, so a failed write leaves the existing settings file
     ''' untouched. File.Move fails when the target exists, hence the delete. Errors from delete or
     ''' move are thrown, not returned as False.
@@ -126,6 +211,7 @@ Friend NotInheritable Class PersistentSettings
     End Function
 
     Public Function Load() As Boolean
+        LoadReaderData()
         Return LoadFile(_settingsFilePath)
     End Function
 
