@@ -2,7 +2,7 @@
 
 Imports System.ComponentModel
 
-Imports RenleTro.Logger
+Imports LogLevel = RenleTro.Logger.LogLevel
 Imports RenleTro.Logger.AppLogger
 Imports RenleTro.RFID.EPCglobal.TDS
 Imports RenleTro.Utility

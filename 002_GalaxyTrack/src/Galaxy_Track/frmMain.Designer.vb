@@ -73,6 +73,7 @@ Partial Class frmMain
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
+        Me.Font = New System.Drawing.Font("Tahoma", 8.0!) 'Mono draws no text in the 20-pixel buttons at its default 8.25 pt.
         Me.AutoScroll = True
         Me.ClientSize = New System.Drawing.Size(240, 294)
         Me.Controls.Add(Me.BtnInvTrl)
