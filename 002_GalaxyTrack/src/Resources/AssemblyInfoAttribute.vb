@@ -15,6 +15,7 @@ Imports System.Reflection
 '  Build Number
 '  Revision
 <Assembly: AssemblyVersion("1.2.4.0")> 
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Tests")> 
 
 Namespace Resources
 
