@@ -28,7 +28,7 @@ Namespace Reader
         End Function
 
         Public Sub Start()
-            Dim Exe As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ReaderFixture).Assembly.Location), "LLRPReader.exe")
+            Dim Exe As String = IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ReaderFixture).Assembly.Location), "../../../../stubs/LLRPReader/bin/Debug/net48/LLRPReader.exe"))
             Dim Info As New ProcessStartInfo("mono", String.Format("""{0}"" ""{1}""", Exe, TagFile))
             Info.UseShellExecute = False
             Info.RedirectStandardOutput = True
