@@ -68,6 +68,7 @@ Partial Class frmLocate
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
+        Me.Font = New System.Drawing.Font("Tahoma", 8.0!) 'Mono draws no text in the 20-pixel Locate button at its default 8.25 pt.
         Me.AutoScroll = True
         Me.ClientSize = New System.Drawing.Size(352, 375)
         Me.Controls.Add(Me.SignalBar)

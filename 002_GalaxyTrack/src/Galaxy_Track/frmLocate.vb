@@ -185,7 +185,7 @@ Public Class frmLocate
                         ' so Change is called only when the period differs.
                         If _previousDistance <> val Then
                             _previousDistance = val
-                            _tagTimer.Change(-1, val)
+                            _tagTimer.Change(val, val)
                         End If
                     End If
 
