@@ -2212,7 +2212,7 @@ Public Class LLRPControl
         ' The order matters. The reserved-bank write runs before the kill in the same access
         ' command, and HandleKillTagResponse checks the write result before the kill result.
         TagKillAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.Reserved, 2, KILL_PASSWORD_LIST))
-        TagKillAccessCmd.SubParameters.Add(New C1G2Kill(&H27, CUInt(0)))
+        TagKillAccessCmd.SubParameters.Add(New C1G2Kill(&H27, KILL_PASSWORD))
 
         ' Access report spec to indicate when to send read data reports to client
         ARS = New AccessReportSpec(AccessReportTriggerType.Whenever_AccessSpec_is_complete)
@@ -2353,6 +2353,7 @@ Public Class LLRPControl
 
                         Else
                             HandleWriteTagResponse(EPCEncodingFactory.Create(TagData), WriteResult)
+                            Return
 
                         End If
 
@@ -2363,8 +2364,8 @@ Public Class LLRPControl
 
             Select Case mCurrentState
                 Case CtrlState.WritingTag, CtrlState.RewritingTag
-                    ' This is reached for every report in the write states, whatever the entries
-                    ' held.
+                    ' This is reached for every report in the write states that carries no write
+                    ' result.
                     HandleWriteTagRead(TagActivityList)
                 Case CtrlState.ReadingTag
                     ' TagsRead is queued rather than raised here, so RFIDTagsRead fires after any
@@ -2443,7 +2444,7 @@ Public Class LLRPControl
                 AppLogger.LogMsg(LogLevel.WARNING, _
                     "Motorola: WriteResult.NumWordsWritten={0} but should be {1}", _
                     WriteResult.NumWordsWritten, _
-                    WriteResult.Result.ToString() _
+                    mCorrectNumWordsToWrite _
                 )
             End If
         Else
@@ -2571,8 +2572,8 @@ Public Class LLRPControl
     End Function
 
     ''' <summary>
-    ''' Kill uses the fixed ROSpec with a zero-duration AISpec, plus an access spec whose ID is 0.
-    ''' EnableAccessSpec(0) below refers to that same ID.
+    ''' Kill uses the fixed ROSpec with a zero-duration AISpec, plus an access spec whose ID is 1.
+    ''' EnableAccessSpec(0) below enables every access spec, that one included.
     ''' </summary>
     Protected Function HandleKillTagRequest(ByVal KillTagReq As KillTagRequest) As Boolean
         Dim ok As Boolean
@@ -2595,7 +2596,7 @@ Public Class LLRPControl
         ok = mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
 
         ' Configure and add the Access Spec for killing the tag
-        mAccessSpec = BuildKillAccessSpec(mTagToKill, 0, KillTagReq.AntennaId, mROSpec.ROSpecID)
+        mAccessSpec = BuildKillAccessSpec(mTagToKill, 1, KillTagReq.AntennaId, mROSpec.ROSpecID)
         mLLRPComm.AddAccessSpec(mAccessSpec)
 
         ' enable access spec
