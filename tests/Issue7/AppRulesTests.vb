@@ -9,7 +9,7 @@ Namespace Issue7
         ''' Runs body with a fresh working directory, where the program's data folder ("App") is
         ''' made, and removes it afterwards.
         ''' </summary>
-        Private Shared Sub InDataFolder(ByVal body As Action)
+        Friend Shared Sub InDataFolder(ByVal body As Action)
             Dim previous As String = Environment.CurrentDirectory
             Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
             IO.Directory.CreateDirectory(folder)
