@@ -119,6 +119,7 @@ Partial Class frmInitLocation
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
         Me.AutoScroll = True
         Me.ClientSize = New System.Drawing.Size(238, 204)
+        Me.Font = New System.Drawing.Font("Tahoma", 8.0!) 'Mono draws no text in the 20-pixel Set Locations button at its default 8.25 pt.
         Me.Controls.Add(Me.WriteTagButton)
         Me.Controls.Add(Me.Level2Radio)
         Me.Controls.Add(Me.Level1Radio)
