@@ -135,11 +135,6 @@ Namespace System.Data.SqlServerCe
         Public Sub New()
         End Sub
 
-        Public Sub New(ByVal ParameterName As String, ByVal Value As Object)
-            Me.ParameterName = ParameterName
-            Me.Value = Value
-        End Sub
-
         Public Overrides Property DbType As DbType = DbType.String
         Public Overrides Property Direction As ParameterDirection = ParameterDirection.Input
         Public Overrides Property IsNullable As Boolean
@@ -187,12 +182,6 @@ Namespace System.Data.SqlServerCe
         Public Overrides Function Add(ByVal value As Object) As Integer
             mList.Add(CType(value, SqlCeParameter))
             Return mList.Count - 1
-        End Function
-
-        Public Overloads Function Add(ByVal ParameterName As String, ByVal Value As Object) As SqlCeParameter
-            Dim p As New SqlCeParameter(ParameterName, Value)
-            mList.Add(p)
-            Return p
         End Function
 
         Public Overrides Sub AddRange(ByVal values As Array)
