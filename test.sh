@@ -10,7 +10,7 @@ out=$(mktemp -d)
 Xvfb -displayfd 3 -screen 0 1280x1024x24 -nolisten tcp 3>"$out/display" 2>"$out/xvfb.log" &
 xvfb_pid=$!
 trap 'kill $xvfb_pid 2>/dev/null; rm -rf "$out"' EXIT
-for i in $(seq 100); do [ -s "$out/display" ] || ! kill -0 $xvfb_pid 2>/dev/null && break; sleep 0.1; done
+for i in $(seq 300); do [ -s "$out/display" ] || ! kill -0 $xvfb_pid 2>/dev/null && break; sleep 0.1; done
 [ -s "$out/display" ] || { cat "$out/xvfb.log"; echo "Xvfb did not start"; echo "0 passed, 1 failed"; exit 1; }
 export DISPLAY=:$(cat "$out/display")
 mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow -parallel none "$@" | tee "$out/xunit.out"
