@@ -11,10 +11,32 @@ Module Program
 
     Private Class CeStore
         Inherits SqlCeConnectionManager
+
+        ''' <summary>
+        ''' Runs CmdText with @Id, @Epc and @Seen as parameters, on a command of this connection.
+        ''' </summary>
+        Public Function Execute(ByVal CmdText As String, ByVal Id As Integer, ByVal Epc As String, ByVal Seen As DateTime) As Integer
+            Dim SqlCmd As SqlCeCommand = mSqlConnection.CreateCommand()
+            SqlCmd.Parameters.Add(New SqlCeParameter() With {.ParameterName = "@Id", .Value = Id})
+            SqlCmd.Parameters.Add(New SqlCeParameter() With {.ParameterName = "@Epc", .Value = Epc})
+            SqlCmd.Parameters.Add(New SqlCeParameter() With {.ParameterName = "@Seen", .Value = Seen})
+            Return ExecuteNonQuery(SqlCmd, CmdText)
+        End Function
     End Class
 
     Private Class ServerStore
         Inherits SqlConnectionManager
+
+        ''' <summary>
+        ''' Runs CmdText with @Id, @Epc and @Seen as parameters, on a command of this connection.
+        ''' </summary>
+        Public Function Execute(ByVal CmdText As String, ByVal Id As Integer, ByVal Epc As String, ByVal Seen As DateTime) As Integer
+            Dim SqlCmd As SqlCommand = mSqlConnection.CreateCommand()
+            SqlCmd.Parameters.Add(AsSqlParameter("@Id", Id))
+            SqlCmd.Parameters.Add(AsSqlParameter("@Epc", Epc, 24, False))
+            SqlCmd.Parameters.Add(AsSqlParameter("@Seen", Seen))
+            Return ExecuteNonQuery(SqlCmd, CmdText)
+        End Function
     End Class
 
     Sub Main(ByVal Args() As String)
@@ -51,7 +73,7 @@ Module Program
         Next
         Ce.OpenDatabase("Data Source=" & SourceFile)
         Console.WriteLine("SQL Server Compact database: {0}", SourceFile)
-        RunStatements(AddressOf Ce.ExecuteNonQuery, AddressOf Ce.ExecuteCountQuery)
+        RunStatements(AddressOf Ce.Execute, AddressOf Ce.ExecuteCountQuery)
         Ce.CloseDatabase()
         Console.WriteLine("CopyTable: {0}", RenleTro.Data.Misc.CopyTable(New SqlCeConnection("Data Source=" & SourceFile), New SqlCeConnection("Data Source=" & CopyFile), "Tag"))
         Ce.OpenDatabase("Data Source=" & CopyFile)
@@ -64,25 +86,23 @@ Module Program
             Console.WriteLine("SQL Server open: {0}", Server.IsOpen)
             If Server.IsOpen Then
                 Server.ExecuteNonQuery("CREATE TABLE Tag (Id int, Epc nvarchar(24), Seen datetime)")
-                RunStatements(AddressOf Server.ExecuteNonQuery, AddressOf Server.ExecuteCountQuery)
+                RunStatements(AddressOf Server.Execute, AddressOf Server.ExecuteCountQuery)
                 Server.CloseDatabase()
             End If
         End If
     End Sub
 
     ''' <summary>
-    ''' The same statements on either manager.
+    ''' The same statements on either manager; every value goes in as a parameter.
     ''' </summary>
-    Private Sub RunStatements(ByVal NonQuery As Func(Of String, Integer), ByVal CountQuery As Func(Of String, Integer))
+    Private Sub RunStatements(ByVal Execute As Func(Of String, Integer, String, DateTime, Integer), ByVal CountQuery As Func(Of String, Integer))
         Dim Inserted As Integer = 0
         For Id As Integer = 1 To 3
-            Inserted += NonQuery(String.Format("INSERT INTO Tag (Id, Epc, Seen) VALUES ({0}, {1}, {2})", Id, _
-                                              SqlCeConnectionManager.AsValueString("3000" & Id.ToString("X20"), 24, False), _
-                                              SqlCeConnectionManager.AsValueString(New DateTime(2026, 12, Id))))
+            Inserted += Execute("INSERT INTO Tag (Id, Epc, Seen) VALUES (@Id, @Epc, @Seen)", Id, "3000" & Id.ToString("X20"), New DateTime(2026, 12, Id))
         Next
         Console.WriteLine("Inserted rows: {0}", Inserted)
-        Console.WriteLine("Updated rows: {0}", NonQuery("UPDATE Tag SET Epc = 'moved' WHERE Id > 1"))
-        Console.WriteLine("Count of moved: {0}", CountQuery("SELECT COUNT(*) FROM Tag WHERE Epc = 'moved'"))
+        Console.WriteLine("Updated rows: {0}", Execute("UPDATE Tag SET Epc = @Epc, Seen = @Seen WHERE Id > @Id", 1, "moved", New DateTime(2026, 12, 15)))
+        Console.WriteLine("Rows in the table: {0}", CountQuery("SELECT COUNT(*) FROM Tag"))
     End Sub
 
 End Module

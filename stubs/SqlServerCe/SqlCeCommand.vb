@@ -135,7 +135,7 @@ Namespace System.Data.SqlServerCe
         Public Sub New()
         End Sub
 
-        Public Overrides Property DbType As DbType = DbType.String
+        Public Overrides Property DbType As DbType = DbType.Object
         Public Overrides Property Direction As ParameterDirection = ParameterDirection.Input
         Public Overrides Property IsNullable As Boolean
         Public Overrides Property ParameterName As String
@@ -158,7 +158,7 @@ Namespace System.Data.SqlServerCe
         End Property
 
         Public Overrides Sub ResetDbType()
-            DbType = DbType.String
+            DbType = DbType.Object
         End Sub
     End Class
 

@@ -73,6 +73,12 @@ Namespace SqlServer
             Return Row
         End Function
 
+        Private Function Execute(ByVal CmdText As String, ByVal ParamArray Parameters() As SqlParameter) As Integer
+            Dim Cmd As SqlCommand = mDb.NewCommand()
+            Cmd.Parameters.AddRange(Parameters)
+            Return mDb.ExecuteNonQuery(Cmd, CmdText)
+        End Function
+
         <Fact>
         Public Sub OpenDatabaseOpensAndLogsWhenTheServerIsDown()
             Assert.True(mDb.IsOpen)
@@ -85,7 +91,8 @@ Namespace SqlServer
         <Fact>
         Public Sub ExecuteNonQueryReturnsTheRowsChangedAndZeroOnError()
             mDb.ExecuteNonQuery("CREATE TABLE Counted (Id int)")
-            Assert.Equal(3, mDb.ExecuteNonQuery("INSERT INTO Counted VALUES (1), (2), (3)"))
+            Execute("INSERT INTO Counted VALUES (@One), (@One), (@One)", SqlConnectionManager.AsSqlParameter("@One", 1))
+            Assert.Equal(3, mDb.ExecuteNonQuery("DELETE FROM Counted"))
             Assert.Equal(0, mDb.ExecuteNonQuery("DELETE FROM Missing"))
         End Sub
 
@@ -116,22 +123,27 @@ Namespace SqlServer
 
         <Fact>
         Public Sub ExecuteSingleItemQueryGivesTheFirstColumnOfTheFirstRow()
-            mDb.ExecuteNonQuery("CREATE TABLE Single (Name nvarchar(10), Id int); INSERT INTO Single VALUES ('first', 1), ('second', 2)")
+            mDb.ExecuteNonQuery("CREATE TABLE Single (Name nvarchar(10), Id int)")
+            Execute("INSERT INTO Single VALUES (@First, @One), (@Second, @Two)", SqlConnectionManager.AsSqlParameter("@First", "first", 10, False),
+                    SqlConnectionManager.AsSqlParameter("@One", 1), SqlConnectionManager.AsSqlParameter("@Second", "second", 10, False), SqlConnectionManager.AsSqlParameter("@Two", 2))
             Assert.Equal("first", mDb.ExecuteSingleItemQuery("SELECT Name, Id FROM Single ORDER BY Id"))
         End Sub
 
         <Fact>
         Public Sub ExecuteCountQueryGivesTheCountOrItsResultCodes()
-            mDb.ExecuteNonQuery("CREATE TABLE Tally (Id int); INSERT INTO Tally VALUES (1), (NULL)")
+            mDb.ExecuteNonQuery("CREATE TABLE Tally (Id int)")
+            Assert.Equal(-3, mDb.ExecuteCountQuery("SELECT Id FROM Tally"))
+            Execute("INSERT INTO Tally VALUES (@Id), (NULL)", SqlConnectionManager.AsSqlParameter("@Id", 1))
             Assert.Equal(2, mDb.ExecuteCountQuery("SELECT COUNT(*) FROM Tally"))
             Assert.Equal(-2, mDb.ExecuteCountQuery("SELECT Id FROM Tally WHERE Id IS NULL"))
-            Assert.Equal(-3, mDb.ExecuteCountQuery("SELECT Id FROM Tally WHERE Id > 5"))
         End Sub
 
         <Fact>
         Public Sub ExecuteQueryReadsEveryRow()
-            mDb.ExecuteNonQuery("CREATE TABLE Readings (Id int, Value float, Label nvarchar(10), Taken datetime); " &
-                                "INSERT INTO Readings VALUES (1, 0.25, 'low', '2024-01-02 03:04:05'), (2, NULL, NULL, NULL)")
+            mDb.ExecuteNonQuery("CREATE TABLE Readings (Id int, Value float, Label nvarchar(10), Taken datetime)")
+            Execute("INSERT INTO Readings VALUES (@One, @Value, @Label, @Taken), (@Two, NULL, NULL, NULL)", SqlConnectionManager.AsSqlParameter("@One", 1),
+                    SqlConnectionManager.AsSqlParameter("@Value", 0.25), SqlConnectionManager.AsSqlParameter("@Label", "low", 10, False),
+                    SqlConnectionManager.AsSqlParameter("@Taken", New DateTime(2024, 1, 2, 3, 4, 5)), SqlConnectionManager.AsSqlParameter("@Two", 2))
             Using Reader As SqlDataReader = mDb.ExecuteQuery("SELECT * FROM Readings ORDER BY Id")
                 Assert.True(Reader.Read())
                 Assert.Equal(New Object() {1, 0.25, "low", New DateTime(2024, 1, 2, 3, 4, 5)}, Values(Reader))

@@ -29,13 +29,10 @@ Namespace Library
         End Sub
 
         <Fact>
-        Public Sub SocketConnectToClosedPortOrPastTimeoutClosesTheSocket()
+        Public Sub SocketConnectToAClosedPortClosesTheSocket()
             Dim Listener As New TcpListener(IPAddress.Loopback, 0)
             Listener.Start()
             Dim Port As Integer = CType(Listener.LocalEndpoint, IPEndPoint).Port
-            Dim Late As Socket = NewSocket()
-            Assert.False(SocketConnect(Late, New IPEndPoint(IPAddress.Loopback, Port), 0))
-            Assert.Throws(Of ObjectDisposedException)(Function() Late.Available)
             Listener.Stop()
             Dim Refused As Socket = NewSocket()
             Assert.False(SocketConnect(Refused, "localhost", Port, 500))

@@ -42,18 +42,24 @@ Namespace Library
             AppLogger.Remove(mLog)
         End Sub
 
+        Private Function Insert(ByVal Name As Object, ByVal Seen As Object) As Integer
+            Dim SqlCmd As SqlCeCommand = mDb.Connection.CreateCommand()
+            SqlCmd.Parameters.Add(New SqlCeParameter() With {.ParameterName = "@Name", .Value = Name})
+            SqlCmd.Parameters.Add(New SqlCeParameter() With {.ParameterName = "@Seen", .Value = Seen})
+            Return mDb.ExecuteNonQuery(SqlCmd, "INSERT INTO Item (Name, Seen) VALUES (@Name, @Seen)")
+        End Function
+
         <Fact>
         Public Sub StatementsQueriesAndLastIdentity()
             Assert.True(mDb.IsOpen)
-            Dim Sql As String = "INSERT INTO Item (Name, Seen) VALUES ({0}, {1})"
-            Assert.Equal(1, mDb.ExecuteNonQuery(String.Format(Sql, SqlCeConnectionManager.AsValueString("O'Brien", 20, False), SqlCeConnectionManager.AsValueString(New DateTime(2020, 5, 6, 7, 8, 9)))))
+            Assert.Equal(1, Insert("O'Brien", New DateTime(2020, 5, 6, 7, 8, 9)))
             Assert.Equal(1, mDb.GetLastIdentity())
-            Assert.Equal(1, mDb.ExecuteNonQuery(String.Format(Sql, SqlCeConnectionManager.AsValueString(Nothing, 20, True), SqlCeConnectionManager.AsValueString(DateTime.MinValue, , True))))
+            Assert.Equal(1, Insert(DBNull.Value, DBNull.Value))
             Assert.Equal(2, mDb.GetLastIdentity())
             Assert.Equal(2, mDb.ExecuteCountQuery("SELECT COUNT(*) FROM Item"))
-            Assert.Equal("O'Brien", mDb.ExecuteSingleItemQuery("SELECT Name FROM Item WHERE Id = 1"))
-            Assert.Null(mDb.ExecuteSingleItemQuery("SELECT Name FROM Item WHERE Id = 9"))
-            Assert.Equal(-1, mDb.ExecuteCountQuery("SELECT Name FROM Item WHERE Id = 1"))
+            Assert.Equal("O'Brien", mDb.ExecuteSingleItemQuery("SELECT Name FROM Item ORDER BY Id"))
+            Assert.Null(mDb.ExecuteSingleItemQuery("SELECT Name FROM Item WHERE Id IS NULL"))
+            Assert.Equal(-1, mDb.ExecuteCountQuery("SELECT Name FROM Item ORDER BY Id"))
             Using Rdr As SqlCeDataReader = mDb.ExecuteQuery("SELECT Name, Seen FROM Item ORDER BY Id")
                 Assert.True(Rdr.Read())
                 Assert.Equal(New DateTime(2020, 5, 6, 7, 8, 9), SqlCeConnectionManager.GetDateValue(Rdr("Seen"), Nothing))
@@ -64,11 +70,20 @@ Namespace Library
         End Sub
 
         <Fact>
+        Public Sub AsValueStringQuotesCutsAndWritesNull()
+            Assert.Equal("'a''b'", SqlCeConnectionManager.AsValueString("a'bc", 3, False))
+            Assert.Equal("NULL", SqlCeConnectionManager.AsValueString(CStr(Nothing), 20, True))
+            Assert.Equal("''", SqlCeConnectionManager.AsValueString(CStr(Nothing), 20, False))
+            Assert.Equal("'2020-05-06T07:08:09.000'", SqlCeConnectionManager.AsValueString(New DateTime(2020, 5, 6, 7, 8, 9)))
+            Assert.Equal("NULL", SqlCeConnectionManager.AsValueString(DateTime.MinValue, , True))
+        End Sub
+
+        <Fact>
         Public Sub FailingStatementIsLoggedWithItsErrorAndText()
-            Assert.Equal(0, mDb.ExecuteNonQuery("INSERT INTO Missing VALUES (1)"))
+            Assert.Equal(0, mDb.ExecuteNonQuery("DELETE FROM Missing"))
             Assert.Contains(mLog.Lines, Function(l) l.Contains("SqlCeException Errors Count = 1"))
             Assert.Contains(mLog.Lines, Function(l) l.Contains("no such table: Missing"))
-            Assert.Contains(mLog.Lines, Function(l) l.EndsWith("CommandText = INSERT INTO Missing VALUES (1)"))
+            Assert.Contains(mLog.Lines, Function(l) l.EndsWith("CommandText = DELETE FROM Missing"))
         End Sub
 
         <Fact>
@@ -86,14 +101,14 @@ Namespace Library
             Dim Lock As IDbTransaction = Other.Connection.BeginTransaction()
             Dim Cmd As SqlCeCommand = Other.Connection.CreateCommand()
             Cmd.Transaction = Lock
-            Cmd.CommandText = "INSERT INTO Item (Name) VALUES ('held')"
+            Cmd.CommandText = "INSERT INTO Item DEFAULT VALUES"
             Cmd.ExecuteNonQuery()
             Dim Release As New Threading.Thread(Sub()
                                                     Threading.Thread.Sleep(1500)
                                                     Lock.Commit()
                                                 End Sub)
             Release.Start()
-            Assert.Equal(1, mDb.ExecuteNonQuery("INSERT INTO Item (Name) VALUES ('later')"))
+            Assert.Equal(1, mDb.ExecuteNonQuery("INSERT INTO Item DEFAULT VALUES"))
             Release.Join()
             Other.CloseDatabase()
             Assert.Equal(2, mDb.ExecuteCountQuery("SELECT COUNT(*) FROM Item"))
@@ -101,19 +116,23 @@ Namespace Library
 
         <Fact>
         Public Sub CopyTableReplacesRowsAndWritesOldDatesAsNull()
-            mDb.ExecuteNonQuery("INSERT INTO Item (Name, Seen) VALUES ('new', '2021-01-02 03:04:05')")
-            mDb.ExecuteNonQuery("INSERT INTO Item (Name, Seen) VALUES ('old', '1850-01-01 00:00:00')")
+            Insert("new", New DateTime(2021, 1, 2, 3, 4, 5))
+            Insert("old", New DateTime(1850, 1, 1))
             Dim Target As New CeDatabase()
             Target.OpenDatabase(CeDatabase.CreateNew())
             Target.ExecuteNonQuery("CREATE TABLE Item (Id INTEGER PRIMARY KEY, Name nvarchar(20), Seen datetime)")
-            Target.ExecuteNonQuery("INSERT INTO Item (Name) VALUES ('stale')")
+            Target.ExecuteNonQuery("INSERT INTO Item DEFAULT VALUES")
             Dim TargetConnection As New SqlCeConnection(Target.Connection.ConnectionString)
             Target.CloseDatabase()
             Assert.True(Misc.CopyTable(New SqlCeConnection(mDb.Connection.ConnectionString), TargetConnection, "Item"))
             Target.OpenDatabase(TargetConnection.ConnectionString)
             Assert.Equal(2, Target.ExecuteCountQuery("SELECT COUNT(*) FROM Item"))
-            Assert.Equal(New DateTime(2021, 1, 2, 3, 4, 5), Target.ExecuteSingleItemQuery("SELECT Seen FROM Item WHERE Name = 'new'"))
-            Assert.Equal(DBNull.Value, Target.ExecuteSingleItemQuery("SELECT Seen FROM Item WHERE Name = 'old'"))
+            Using Rdr As SqlCeDataReader = Target.ExecuteQuery("SELECT Name, Seen FROM Item ORDER BY Id")
+                Assert.True(Rdr.Read())
+                Assert.Equal(New Object() {"new", New DateTime(2021, 1, 2, 3, 4, 5)}, New Object() {Rdr("Name"), Rdr("Seen")})
+                Assert.True(Rdr.Read())
+                Assert.Equal(New Object() {"old", DBNull.Value}, New Object() {Rdr("Name"), Rdr("Seen")})
+            End Using
             Target.CloseDatabase()
         End Sub
 
