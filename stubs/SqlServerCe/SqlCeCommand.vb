@@ -12,9 +12,6 @@ Namespace System.Data.SqlServerCe
         Private mTransaction As DbTransaction
         Private mParameters As New SqlCeParameterCollection()
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal CommandText As String, ByVal Connection As SqlCeConnection)
             Me.CommandText = CommandText
             mConnection = Connection
@@ -25,12 +22,6 @@ Namespace System.Data.SqlServerCe
         Public Overrides Property CommandType As CommandType = CommandType.Text
         Public Overrides Property DesignTimeVisible As Boolean
         Public Overrides Property UpdatedRowSource As UpdateRowSource
-
-        Public Shadows ReadOnly Property Parameters As SqlCeParameterCollection
-            Get
-                Return mParameters
-            End Get
-        End Property
 
         Protected Overrides ReadOnly Property DbParameterCollection As DbParameterCollection
             Get
@@ -130,8 +121,6 @@ Namespace System.Data.SqlServerCe
     Public Class SqlCeParameter
         Inherits DbParameter
 
-        Private mSqlDbType As SqlDbType = SqlDbType.NVarChar
-
         Public Sub New()
         End Sub
 
@@ -147,13 +136,9 @@ Namespace System.Data.SqlServerCe
         ''' <summary>
         ''' Setting the SQL type also sets the matching DbType.
         ''' </summary>
-        Public Property SqlDbType As SqlDbType
-            Get
-                Return mSqlDbType
-            End Get
+        Public WriteOnly Property SqlDbType As SqlDbType
             Set(ByVal value As SqlDbType)
-                mSqlDbType = value
-                If value = SqlDbType.DateTime Then DbType = DbType.DateTime
+                If value = Global.System.Data.SqlDbType.DateTime Then DbType = DbType.DateTime
             End Set
         End Property
 

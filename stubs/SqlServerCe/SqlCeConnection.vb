@@ -9,9 +9,6 @@ Namespace System.Data.SqlServerCe
         Private mConnectionString As String
         Private mInner As SqliteConnection
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal ConnectionString As String)
             mConnectionString = ConnectionString
         End Sub

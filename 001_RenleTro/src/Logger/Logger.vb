@@ -33,18 +33,6 @@ Namespace Logger
         End Sub
 
         ''' <summary>
-        ''' Messages below this level are not handed on by LogMsg.
-        ''' </summary>
-        Public Property Level() As LogLevel
-            Get
-                Return mLevel
-            End Get
-            Set(ByVal value As LogLevel)
-                mLevel = value
-            End Set
-        End Property
-
-        ''' <summary>
         ''' Hands the message to LogMessage, with the current time, when it is at or above Level.
         ''' </summary>
         Public Function LogMsg(ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
@@ -96,12 +84,6 @@ Namespace Logger
             MyBase.New(Level)
             mFilePath = IO.Path.Combine(Directory, FileName)
         End Sub
-
-        Public ReadOnly Property FilePath() As String
-            Get
-                Return mFilePath
-            End Get
-        End Property
 
         Protected Friend Overrides Function LogMessage(ByVal Timestamp As Date, ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
             Dim Line As String = FormatMessage(Timestamp, Level, Fmt, Params)

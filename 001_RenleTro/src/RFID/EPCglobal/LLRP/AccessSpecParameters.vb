@@ -39,14 +39,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU8(CByte(CurrentState << 7))
             w.WriteU32(ROSpecID)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AccessSpecID = r.ReadU32()
-            AntennaID = r.ReadU16()
-            ProtocolID = CType(r.ReadU8(), AirProtocols)
-            CurrentState = CType(r.ReadU8() >> 7, AccessSpecState)
-            ROSpecID = r.ReadU32()
-        End Sub
     End Class
 
     Public Class AccessSpecStopTrigger
@@ -69,11 +61,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU8(AccessSpecStopTriggerType)
             w.WriteU16(OperationCountValue)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AccessSpecStopTriggerType = CType(r.ReadU8(), LLRP.AccessSpecStopTriggerType)
-            OperationCountValue = r.ReadU16()
-        End Sub
     End Class
 
     ''' <summary>
@@ -86,12 +73,6 @@ Namespace RFID.EPCglobal.LLRP
         Public Sub New()
             MyBase.New(ParameterType.AccessCommand)
         End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-        End Sub
     End Class
 
     ''' <summary>
@@ -102,12 +83,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Sub New()
             MyBase.New(ParameterType.C1G2TagSpec)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
         End Sub
     End Class
 
@@ -155,15 +130,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteBitArray(MaskBitCount, TagMask)
             w.WriteBitArray(DataBitCount, TagData)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            Dim Bits As Byte = r.ReadU8()
-            MB = CType(Bits >> 6, C1G2MemoryBank)
-            Match = (Bits And &H20) <> 0
-            Pointer = r.ReadU16()
-            TagMask = r.ReadBitArray(MaskBitCount)
-            TagData = r.ReadBitArray(DataBitCount)
-        End Sub
     End Class
 
     Public Class C1G2Write
@@ -195,14 +161,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(WordPointer)
             w.WriteU16Array(WriteData)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            OpSpecID = r.ReadU16()
-            AccessPassword = r.ReadU32()
-            MB = CType(r.ReadU8() >> 6, C1G2MemoryBank)
-            WordPointer = r.ReadU16()
-            WriteData = r.ReadU16Array()
-        End Sub
     End Class
 
     Public Class C1G2Kill
@@ -225,11 +183,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(OpSpecID)
             w.WriteU32(KillPassword)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            OpSpecID = r.ReadU16()
-            KillPassword = r.ReadU32()
-        End Sub
     End Class
 
     Public Class AccessReportSpec
@@ -248,10 +201,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(AccessReportTrigger)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AccessReportTrigger = CType(r.ReadU8(), AccessReportTriggerType)
         End Sub
     End Class
 

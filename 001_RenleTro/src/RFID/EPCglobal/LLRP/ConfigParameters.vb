@@ -10,11 +10,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.Identification)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(IDType)
-            w.WriteU8Array(ReaderID)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             IDType = CType(r.ReadU8(), IdentificationType)
             ReaderID = r.ReadU8Array()
@@ -29,8 +24,6 @@ Namespace RFID.EPCglobal.LLRP
         Inherits Parameter
 
         Public Property MaxNumberOfAntennaSupported As UInt16
-        Public Property CanSetAntennaProperties As Boolean
-        Public Property HasUTCClockCapability As Boolean
         Public Property DeviceManufacturerName As UInt32
         Public Property ModelName As UInt32
         Public Property ReaderFirmwareVersion As String = ""
@@ -39,19 +32,9 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.GeneralDeviceCapabilities)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(MaxNumberOfAntennaSupported)
-            w.WriteU16(CUShort(If(CanSetAntennaProperties, &H8000, 0) Or If(HasUTCClockCapability, &H4000, 0)))
-            w.WriteU32(DeviceManufacturerName)
-            w.WriteU32(ModelName)
-            w.WriteUtf8(ReaderFirmwareVersion)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             MaxNumberOfAntennaSupported = r.ReadU16()
-            Dim Bits As UInt16 = r.ReadU16()
-            CanSetAntennaProperties = (Bits And &H8000) <> 0
-            HasUTCClockCapability = (Bits And &H4000) <> 0
+            r.ReadU16() ' antenna property and UTC clock flags
             DeviceManufacturerName = r.ReadU32()
             ModelName = r.ReadU32()
             ReaderFirmwareVersion = r.ReadUtf8()
@@ -68,11 +51,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.ReceiveSensitivityTableEntry)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(Index)
-            w.WriteU16(CUShort(ReceiveSensitivityValue And &HFFFF))
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             Index = r.ReadU16()
             ReceiveSensitivityValue = ToInt16(r.ReadU16())
@@ -85,21 +63,12 @@ Namespace RFID.EPCglobal.LLRP
     Public Class RegulatoryCapabilities
         Inherits Parameter
 
-        Public Property CountryCode As UInt16
-        Public Property CommunicationsStandard As UInt16
-
         Public Sub New()
             MyBase.New(ParameterType.RegulatoryCapabilities)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(CountryCode)
-            w.WriteU16(CommunicationsStandard)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            CountryCode = r.ReadU16()
-            CommunicationsStandard = r.ReadU16()
+            r.ReadBytes(4) ' country code and communications standard
         End Sub
     End Class
 
@@ -111,9 +80,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Sub New()
             MyBase.New(ParameterType.UHFBandCapabilities)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
         End Sub
 
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
@@ -130,11 +96,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.TransmitPowerLevelTableEntry)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(Index)
-            w.WriteU16(CUShort(TransmitPowerValue And &HFFFF))
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             Index = r.ReadU16()
             TransmitPowerValue = ToInt16(r.ReadU16())
@@ -144,24 +105,12 @@ Namespace RFID.EPCglobal.LLRP
     Public Class C1G2LLRPCapabilities
         Inherits Parameter
 
-        Public Property CanSupportBlockErase As Boolean
-        Public Property CanSupportBlockWrite As Boolean
-        Public Property MaxNumSelectFiltersPerQuery As UInt16
-
         Public Sub New()
             MyBase.New(ParameterType.C1G2LLRPCapabilities)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(CByte(If(CanSupportBlockErase, &H80, 0) Or If(CanSupportBlockWrite, &H40, 0)))
-            w.WriteU16(MaxNumSelectFiltersPerQuery)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            Dim Bits As Byte = r.ReadU8()
-            CanSupportBlockErase = (Bits And &H80) <> 0
-            CanSupportBlockWrite = (Bits And &H40) <> 0
-            MaxNumSelectFiltersPerQuery = r.ReadU16()
+            r.ReadBytes(3) ' block erase and write flags, filters per query
         End Sub
     End Class
 
@@ -174,25 +123,11 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.ReaderEventNotificationSpec)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-        End Sub
-
         Friend Overrides Function EncodedParameters() As IEnumerable(Of Parameter)
             Dim List As New List(Of Parameter)(EventNotificationState)
             List.AddRange(SubParameters)
             Return List
         End Function
-
-        Friend Overrides Sub AddDecoded(ByVal Param As Parameter)
-            If Param.Type = ParameterType.EventNotificationState Then
-                EventNotificationState.Add(DirectCast(Param, LLRP.EventNotificationState))
-            Else
-                MyBase.AddDecoded(Param)
-            End If
-        End Sub
     End Class
 
     Public Class EventNotificationState
@@ -215,38 +150,17 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(EventType)
             w.WriteU8(If(NotificationState, CByte(&H80), CByte(0)))
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            EventType = CType(r.ReadU16(), NotificationEventType)
-            NotificationState = (r.ReadU8() And &H80) <> 0
-        End Sub
     End Class
 
     ''' <summary>
-    ''' A vendor's own parameter (type 1023): vendor ID, subtype and the vendor's data. It is
-    ''' decoded as such once RenleTro.RFID.Motorola.LLRP.ParameterFactory.Register has run.
+    ''' A vendor's own parameter (type 1023), whose body is kept unread. It is decoded as such
+    ''' once RenleTro.RFID.Motorola.LLRP.ParameterFactory.Register has run.
     ''' </summary>
     Public Class Custom
         Inherits Parameter
 
-        Public Property VendorIdentifier As UInt32
-        Public Property ParameterSubtype As UInt32
-        Public Property Data As Byte() = New Byte() {}
-
         Public Sub New()
             MyBase.New(ParameterType.Custom)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU32(VendorIdentifier)
-            w.WriteU32(ParameterSubtype)
-            w.WriteBytes(Data)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            VendorIdentifier = r.ReadU32()
-            ParameterSubtype = r.ReadU32()
-            Data = r.ReadBytes(r.Remaining)
         End Sub
     End Class
 

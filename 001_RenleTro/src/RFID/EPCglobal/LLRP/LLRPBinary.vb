@@ -41,29 +41,12 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         ''' <summary>
-        ''' u8v: a byte count, then the bytes.
-        ''' </summary>
-        Public Sub WriteU8Array(ByVal Data As IList(Of Byte))
-            WriteU16(CUShort(Data.Count))
-            For Each b As Byte In Data
-                WriteU8(b)
-            Next
-        End Sub
-
-        ''' <summary>
         ''' u1v: a bit count, then the bits in whole bytes. Data is cut or zero-padded to that many
         ''' bytes.
         ''' </summary>
         Public Sub WriteBitArray(ByVal BitCount As UInt16, ByVal Data As Byte())
             WriteU16(BitCount)
             WriteBytes(FitBits(BitCount, Data))
-        End Sub
-
-        ''' <summary>
-        ''' utf8v: a byte count, then the UTF-8 bytes.
-        ''' </summary>
-        Public Sub WriteUtf8(ByVal Value As String)
-            WriteU8Array(System.Text.Encoding.UTF8.GetBytes(If(Value, "")))
         End Sub
 
         ''' <summary>
@@ -141,15 +124,6 @@ Namespace RFID.EPCglobal.LLRP
             Dim Result As Byte() = New Byte(Count - 1) {}
             Array.Copy(mData, mPosition, Result, 0, Count)
             mPosition += Count
-            Return Result
-        End Function
-
-        Public Function ReadU16Array() As List(Of UInt16)
-            Dim Count As Integer = ReadU16()
-            Dim Result As New List(Of UInt16)(Count)
-            For i As Integer = 1 To Count
-                Result.Add(ReadU16())
-            Next
             Return Result
         End Function
 

@@ -61,19 +61,6 @@ Namespace RFID.EPCglobal.LLRP
                 Dim StatusType As MessageType = t
                 Register(t, Function() New StatusMessage(StatusType))
             Next
-            For Each t As MessageType In New MessageType() {MessageType.CLOSE_CONNECTION, MessageType.ADD_ROSPEC, MessageType.ADD_ACCESSSPEC,
-                    MessageType.GET_SUPPORTED_VERSION, MessageType.KEEPALIVE, MessageType.KEEPALIVE_ACK, MessageType.ENABLE_EVENTS_AND_REPORTS}
-                Dim PlainType As MessageType = t
-                Register(t, Function() New Message(PlainType))
-            Next
-            For Each t As MessageType In New MessageType() {MessageType.DELETE_ROSPEC, MessageType.START_ROSPEC, MessageType.ENABLE_ROSPEC,
-                    MessageType.DELETE_ACCESSSPEC, MessageType.ENABLE_ACCESSSPEC}
-                Dim IDType As MessageType = t
-                Register(t, Function() New SpecIDMessage(IDType, 0))
-            Next
-            Register(MessageType.GET_READER_CAPABILITIES, Function() New GET_READER_CAPABILITIES())
-            Register(MessageType.GET_READER_CONFIG, Function() New GET_READER_CONFIG())
-            Register(MessageType.SET_READER_CONFIG, Function() New SET_READER_CONFIG())
             Register(MessageType.SET_READER_CONFIG_RESPONSE, Function() New SET_READER_CONFIG_RESPONSE())
             Register(MessageType.GET_SUPPORTED_VERSION_RESPONSE, Function() New GET_SUPPORTED_VERSION_RESPONSE())
             Register(MessageType.RO_ACCESS_REPORT, Function() New RO_ACCESS_REPORT())
@@ -231,11 +218,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(MessageType.GET_SUPPORTED_VERSION_RESPONSE)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(CurrentVersion)
-            w.WriteU8(SupportedVersion)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             CurrentVersion = r.ReadU8()
             SupportedVersion = r.ReadU8()
@@ -259,10 +241,6 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU32(SpecID)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            SpecID = r.ReadU32()
-        End Sub
     End Class
 
     Public Class GET_READER_CAPABILITIES
@@ -281,10 +259,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(RequestedData)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            RequestedData = CType(r.ReadU8(), GetReaderCapabilitiesRequestedData)
         End Sub
     End Class
 
@@ -305,13 +279,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU8(RequestedData)
             w.WriteU16(GPIPortNum)
             w.WriteU16(GPOPortNum)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AntennaID = r.ReadU16()
-            RequestedData = CType(r.ReadU8(), GetReaderConfigRequestedData)
-            GPIPortNum = r.ReadU16()
-            GPOPortNum = r.ReadU16()
         End Sub
     End Class
 
@@ -337,10 +304,6 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(If(ResetToFactoryDefault, CByte(&H80), CByte(0)))
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ResetToFactoryDefault = (r.ReadU8() And &H80) <> 0
-        End Sub
     End Class
 
     ''' <summary>
@@ -354,12 +317,6 @@ Namespace RFID.EPCglobal.LLRP
         Public Sub New()
             MyBase.New(MessageType.RO_ACCESS_REPORT)
         End Sub
-
-        Friend Overrides Function EncodedParameters() As IEnumerable(Of Parameter)
-            Dim List As New List(Of Parameter)(TagReportData)
-            List.AddRange(SubParameters)
-            Return List
-        End Function
 
         Friend Overrides Sub AddDecoded(ByVal Param As Parameter)
             If Param.Type = ParameterType.TagReportData Then
@@ -379,13 +336,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(MessageType.READER_EVENT_NOTIFICATION)
         End Sub
 
-        Friend Overrides Function EncodedParameters() As IEnumerable(Of Parameter)
-            Dim List As New List(Of Parameter)
-            If ReaderEventNotificationData IsNot Nothing Then List.Add(ReaderEventNotificationData)
-            List.AddRange(SubParameters)
-            Return List
-        End Function
-
         Friend Overrides Sub AddDecoded(ByVal Param As Parameter)
             If Param.Type = ParameterType.ReaderEventNotificationData Then
                 ReaderEventNotificationData = DirectCast(Param, LLRP.ReaderEventNotificationData)
@@ -396,30 +346,18 @@ Namespace RFID.EPCglobal.LLRP
     End Class
 
     ''' <summary>
-    ''' A vendor's own message (type 1023): vendor ID, subtype and the vendor's data. It is decoded
-    ''' as such once RenleTro.RFID.Motorola.LLRP.MessageFactory.Register has run.
+    ''' A vendor's own message (type 1023), whose vendor ID, subtype and data are skipped. It is
+    ''' decoded as such once RenleTro.RFID.Motorola.LLRP.MessageFactory.Register has run.
     ''' </summary>
     Public Class CUSTOM_MESSAGE
         Inherits Message
-
-        Public Property VendorIdentifier As UInt32
-        Public Property MessageSubtype As Byte
-        Public Property Data As Byte() = New Byte() {}
 
         Public Sub New()
             MyBase.New(MessageType.CUSTOM_MESSAGE)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU32(VendorIdentifier)
-            w.WriteU8(MessageSubtype)
-            w.WriteBytes(Data)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            VendorIdentifier = r.ReadU32()
-            MessageSubtype = r.ReadU8()
-            Data = r.ReadBytes(r.Remaining)
+            r.ReadBytes(r.Remaining) ' vendor ID, subtype and the vendor's data
         End Sub
     End Class
 

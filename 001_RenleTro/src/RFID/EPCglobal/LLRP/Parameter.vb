@@ -83,42 +83,13 @@ Namespace RFID.EPCglobal.LLRP
             Register(ParameterType.RegulatoryCapabilities, Function() New RegulatoryCapabilities())
             Register(ParameterType.UHFBandCapabilities, Function() New UHFBandCapabilities())
             Register(ParameterType.TransmitPowerLevelTableEntry, Function() New TransmitPowerLevelTableEntry())
-            Register(ParameterType.ROSpec, Function() New ROSpec())
-            Register(ParameterType.ROBoundarySpec, Function() New ROBoundarySpec())
-            Register(ParameterType.ROSpecStartTrigger, Function() New ROSpecStartTrigger())
-            Register(ParameterType.ROSpecStopTrigger, Function() New ROSpecStopTrigger())
-            Register(ParameterType.AISpec, Function() New AISpec())
-            Register(ParameterType.AISpecStopTrigger, Function() New AISpecStopTrigger())
-            Register(ParameterType.InventoryParameterSpec, Function() New InventoryParameterSpec())
-            Register(ParameterType.AccessSpec, Function() New AccessSpec())
-            Register(ParameterType.AccessSpecStopTrigger, Function() New AccessSpecStopTrigger())
-            Register(ParameterType.AccessCommand, Function() New AccessCommand())
             Register(ParameterType.Identification, Function() New Identification())
-            Register(ParameterType.AntennaConfiguration, Function() New AntennaConfiguration())
-            Register(ParameterType.RFReceiver, Function() New RFReceiver())
-            Register(ParameterType.RFTransmitter, Function() New RFTransmitter())
-            Register(ParameterType.ROReportSpec, Function() New ROReportSpec())
-            Register(ParameterType.TagReportContentSelector, Function() New TagReportContentSelector())
-            Register(ParameterType.AccessReportSpec, Function() New AccessReportSpec())
             Register(ParameterType.TagReportData, Function() New TagReportData())
             Register(ParameterType.EPCData, Function() New EPCData())
-            Register(ParameterType.ReaderEventNotificationSpec, Function() New ReaderEventNotificationSpec())
-            Register(ParameterType.EventNotificationState, Function() New EventNotificationState())
             Register(ParameterType.ReaderEventNotificationData, Function() New ReaderEventNotificationData())
             Register(ParameterType.ConnectionAttemptEvent, Function() New ConnectionAttemptEvent())
             Register(ParameterType.LLRPStatus, Function() New LLRPStatus())
             Register(ParameterType.C1G2LLRPCapabilities, Function() New C1G2LLRPCapabilities())
-            Register(ParameterType.C1G2InventoryCommand, Function() New C1G2InventoryCommand())
-            Register(ParameterType.C1G2Filter, Function() New C1G2Filter())
-            Register(ParameterType.C1G2TagInventoryMask, Function() New C1G2TagInventoryMask())
-            Register(ParameterType.C1G2TagInventoryStateUnawareFilterAction, Function() New C1G2TagInventoryStateUnawareFilterAction())
-            Register(ParameterType.C1G2RFControl, Function() New C1G2RFControl())
-            Register(ParameterType.C1G2SingulationControl, Function() New C1G2SingulationControl())
-            Register(ParameterType.C1G2TagSpec, Function() New C1G2TagSpec())
-            Register(ParameterType.C1G2TargetTag, Function() New C1G2TargetTag())
-            Register(ParameterType.C1G2Write, Function() New C1G2Write())
-            Register(ParameterType.C1G2Kill, Function() New C1G2Kill())
-            Register(ParameterType.C1G2EPCMemorySelector, Function() New C1G2EPCMemorySelector())
             Register(ParameterType.C1G2WriteOpSpecResult, Function() New C1G2WriteOpSpecResult())
             Register(ParameterType.C1G2KillOpSpecResult, Function() New C1G2KillOpSpecResult())
         End Sub
@@ -265,15 +236,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Shared Function ToInt16(ByVal Value As UInt16) As Int16
             Return CShort(If(Value > 32767US, CInt(Value) - 65536, CInt(Value)))
-        End Function
-
-        Friend Shared Function ToBytes(ByVal Words As IList(Of UInt16)) As Byte()
-            Dim Data As Byte() = New Byte(Words.Count * 2 - 1) {}
-            For i As Integer = 0 To Words.Count - 1
-                Data(2 * i) = CByte(Words(i) >> 8)
-                Data(2 * i + 1) = CByte(Words(i) And &HFFUS)
-            Next
-            Return Data
         End Function
     End Class
 

@@ -27,12 +27,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU8(Priority)
             w.WriteU8(CurrentState)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ROSpecID = r.ReadU32()
-            Priority = r.ReadU8()
-            CurrentState = CType(r.ReadU8(), ROSpecState)
-        End Sub
     End Class
 
     Public Class ROBoundarySpec
@@ -45,12 +39,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.ROBoundarySpec)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-        End Sub
-
         Friend Overrides Function EncodedParameters() As IEnumerable(Of Parameter)
             Dim List As New List(Of Parameter)
             If ROSpecStartTrigger IsNot Nothing Then List.Add(ROSpecStartTrigger)
@@ -58,16 +46,6 @@ Namespace RFID.EPCglobal.LLRP
             List.AddRange(SubParameters)
             Return List
         End Function
-
-        Friend Overrides Sub AddDecoded(ByVal Param As Parameter)
-            If Param.Type = ParameterType.ROSpecStartTrigger Then
-                ROSpecStartTrigger = DirectCast(Param, LLRP.ROSpecStartTrigger)
-            ElseIf Param.Type = ParameterType.ROSpecStopTrigger Then
-                ROSpecStopTrigger = DirectCast(Param, LLRP.ROSpecStopTrigger)
-            Else
-                MyBase.AddDecoded(Param)
-            End If
-        End Sub
     End Class
 
     Public Class ROSpecStartTrigger
@@ -86,10 +64,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(ROSpecStartTriggerType)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ROSpecStartTriggerType = CType(r.ReadU8(), LLRP.ROSpecStartTriggerType)
         End Sub
     End Class
 
@@ -113,11 +87,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU8(ROSpecStopTriggerType)
             w.WriteU32(DurationTriggerValue)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ROSpecStopTriggerType = CType(r.ReadU8(), LLRP.ROSpecStopTriggerType)
-            DurationTriggerValue = r.ReadU32()
-        End Sub
     End Class
 
     ''' <summary>
@@ -135,10 +104,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU16Array(AntennaIDs)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AntennaIDs = r.ReadU16Array()
         End Sub
     End Class
 
@@ -165,11 +130,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU8(AISpecStopTriggerType)
             w.WriteU32(DurationTrigger)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AISpecStopTriggerType = CType(r.ReadU8(), LLRP.AISpecStopTriggerType)
-            DurationTrigger = r.ReadU32()
-        End Sub
     End Class
 
     ''' <summary>
@@ -194,11 +154,6 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU16(InventoryParameterSpecID)
             w.WriteU8(ProtocolID)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            InventoryParameterSpecID = r.ReadU16()
-            ProtocolID = CType(r.ReadU8(), AirProtocols)
         End Sub
     End Class
 
@@ -229,10 +184,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(AntennaID)
         End Sub
 
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            AntennaID = r.ReadU16()
-        End Sub
-
         Friend Overrides Function EncodedParameters() As IEnumerable(Of Parameter)
             Dim List As New List(Of Parameter)
             List.AddRange(RFReceiver)
@@ -241,19 +192,6 @@ Namespace RFID.EPCglobal.LLRP
             List.AddRange(SubParameters)
             Return List
         End Function
-
-        Friend Overrides Sub AddDecoded(ByVal Param As Parameter)
-            Select Case Param.Type
-                Case ParameterType.RFReceiver
-                    RFReceiver.Add(DirectCast(Param, LLRP.RFReceiver))
-                Case ParameterType.RFTransmitter
-                    RFTransmitter.Add(DirectCast(Param, LLRP.RFTransmitter))
-                Case ParameterType.C1G2InventoryCommand
-                    AirProtocolInventoryCommandSettings.Add(Param)
-                Case Else
-                    MyBase.AddDecoded(Param)
-            End Select
-        End Sub
     End Class
 
     Public Class RFReceiver
@@ -275,10 +213,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU16(ReceiverSensitivity)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ReceiverSensitivity = r.ReadU16()
         End Sub
     End Class
 
@@ -308,12 +242,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(ChannelIndex)
             w.WriteU16(TransmitPower)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            HopTableID = r.ReadU16()
-            ChannelIndex = r.ReadU16()
-            TransmitPower = r.ReadU16()
-        End Sub
     End Class
 
     ''' <summary>
@@ -337,10 +265,6 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(If(TagInventoryStateAware, CByte(&H80), CByte(0)))
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            TagInventoryStateAware = (r.ReadU8() And &H80) <> 0
-        End Sub
     End Class
 
     ''' <summary>
@@ -357,10 +281,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(CByte(TruncateAction << 6))
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            TruncateAction = CType(r.ReadU8() >> 6, C1G2TruncateAction)
         End Sub
     End Class
 
@@ -395,12 +315,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(Pointer)
             w.WriteBitArray(MaskBitCount, TagMask)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            MB = CType(r.ReadU8() >> 6, C1G2MemoryBank)
-            Pointer = r.ReadU16()
-            TagMask = r.ReadBitArray(MaskBitCount)
-        End Sub
     End Class
 
     Public Class C1G2TagInventoryStateUnawareFilterAction
@@ -419,10 +333,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(Action)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            Action = CType(r.ReadU8(), C1G2StateUnawareAction)
         End Sub
     End Class
 
@@ -448,11 +358,6 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU16(ModeIndex)
             w.WriteU16(Tari)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ModeIndex = r.ReadU16()
-            Tari = r.ReadU16()
         End Sub
     End Class
 
@@ -485,12 +390,6 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU16(TagPopulation)
             w.WriteU32(TagTransitTime)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            Session = CByte(r.ReadU8() >> 6)
-            TagPopulation = r.ReadU16()
-            TagTransitTime = r.ReadU32()
-        End Sub
     End Class
 
     ''' <summary>
@@ -515,11 +414,6 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(ROReportTrigger)
             w.WriteU16(N)
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            ROReportTrigger = CType(r.ReadU8(), ROReportTriggerType)
-            N = r.ReadU16()
         End Sub
     End Class
 
@@ -560,21 +454,6 @@ Namespace RFID.EPCglobal.LLRP
             Next
             w.WriteU16(Bits)
         End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            Dim Bits As UInt16 = r.ReadU16()
-            Dim Bit As Func(Of Integer, Boolean) = Function(i) (Bits And (&H8000 >> i)) <> 0
-            EnableROSpecID = Bit(0)
-            EnableSpecIndex = Bit(1)
-            EnableInventoryParameterSpecID = Bit(2)
-            EnableAntennaID = Bit(3)
-            EnableChannelIndex = Bit(4)
-            EnablePeakRSSI = Bit(5)
-            EnableFirstSeenTimestamp = Bit(6)
-            EnableLastSeenTimestamp = Bit(7)
-            EnableTagSeenCount = Bit(8)
-            EnableAccessSpecID = Bit(9)
-        End Sub
     End Class
 
     Public Class C1G2EPCMemorySelector
@@ -595,12 +474,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU8(CByte(If(EnableCRC, &H80, 0) Or If(EnablePCBits, &H40, 0)))
-        End Sub
-
-        Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
-            Dim Bits As Byte = r.ReadU8()
-            EnableCRC = (Bits And &H80) <> 0
-            EnablePCBits = (Bits And &H40) <> 0
         End Sub
     End Class
 

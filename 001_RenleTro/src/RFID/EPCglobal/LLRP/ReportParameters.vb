@@ -11,9 +11,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.TagReportData)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
         End Sub
     End Class
@@ -24,18 +21,14 @@ Namespace RFID.EPCglobal.LLRP
     Public Class EPCData
         Inherits Parameter
 
-        Public Property EPCLengthBits As UInt16
         Public Property EPCAsWords As UInt16()
 
         Public Sub New()
             MyBase.New(ParameterType.EPCData)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteBitArray(EPCLengthBits, ToBytes(EPCAsWords))
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
+            Dim EPCLengthBits As UInt16
             EPCAsWords = ToWords(r.ReadBitArray(EPCLengthBits))
         End Sub
     End Class
@@ -52,10 +45,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.EPC_96)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteBytes(LLRPWriter.FitBits(96, ToBytes(EPCAsWords)))
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             EPCAsWords = ToWords(r.ReadBytes(12))
         End Sub
@@ -68,10 +57,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Sub New()
             MyBase.New(ParameterType.AntennaID)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(AntennaID)
         End Sub
 
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
@@ -91,10 +76,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.PeakRSSI)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(CByte(PeakRSSI And &HFF))
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             Dim Value As Integer = r.ReadU8()
             PeakRSSI = CSByte(If(Value > 127, Value - 256, Value))
@@ -108,10 +89,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Sub New()
             MyBase.New(ParameterType.C1G2PC)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(PCBits)
         End Sub
 
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
@@ -128,10 +105,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.AccessSpecID)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU32(AccessSpecID)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             AccessSpecID = r.ReadU32()
         End Sub
@@ -141,22 +114,15 @@ Namespace RFID.EPCglobal.LLRP
         Inherits Parameter
 
         Public Property Result As C1G2WriteOpResult
-        Public Property OpSpecID As UInt16
         Public Property NumWordsWritten As UInt16
 
         Public Sub New()
             MyBase.New(ParameterType.C1G2WriteOpSpecResult)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(Result)
-            w.WriteU16(OpSpecID)
-            w.WriteU16(NumWordsWritten)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             Result = CType(r.ReadU8(), C1G2WriteOpResult)
-            OpSpecID = r.ReadU16()
+            r.ReadU16() ' OpSpecID
             NumWordsWritten = r.ReadU16()
         End Sub
     End Class
@@ -165,20 +131,14 @@ Namespace RFID.EPCglobal.LLRP
         Inherits Parameter
 
         Public Property Result As C1G2KillOpResult
-        Public Property OpSpecID As UInt16
 
         Public Sub New()
             MyBase.New(ParameterType.C1G2KillOpSpecResult)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(Result)
-            w.WriteU16(OpSpecID)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             Result = CType(r.ReadU8(), C1G2KillOpResult)
-            OpSpecID = r.ReadU16()
+            r.ReadU16() ' OpSpecID
         End Sub
     End Class
 
@@ -191,9 +151,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Sub New()
             MyBase.New(ParameterType.ReaderEventNotificationData)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
         End Sub
 
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
@@ -212,10 +169,6 @@ Namespace RFID.EPCglobal.LLRP
             MyBase.New(ParameterType.ConnectionAttemptEvent)
         End Sub
 
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(Status)
-        End Sub
-
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)
             Status = CType(r.ReadU16(), ConnectionAttemptStatusType)
         End Sub
@@ -232,11 +185,6 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Sub New()
             MyBase.New(ParameterType.LLRPStatus)
-        End Sub
-
-        Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU16(StatusCode)
-            w.WriteUtf8(ErrorDescription)
         End Sub
 
         Friend Overrides Sub DecodeFields(ByVal r As LLRPReader)

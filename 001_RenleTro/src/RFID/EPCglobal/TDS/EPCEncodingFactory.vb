@@ -14,13 +14,6 @@ Namespace RFID.EPCglobal.TDS
         End Function
 
         ''' <summary>
-        ''' A copy of the reported tag, or Nothing when Source is Nothing.
-        ''' </summary>
-        Public Shared Function Create(ByVal Source As EPCMemory) As EPCEncoding
-            Return Create(DirectCast(Source, EPCEncoding))
-        End Function
-
-        ''' <summary>
         ''' An EPC of NumBytes bytes (two a word, rounded up) from Words: words past that length are
         ''' dropped and missing ones are zero. NumBytes 0 takes Words as they are. Its PC word is the
         ''' one a Gen2 tag holding it carries: the length in words in the top five bits, and Filter

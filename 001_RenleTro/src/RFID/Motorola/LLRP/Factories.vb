@@ -10,8 +10,8 @@ Namespace RFID.Motorola.LLRP
         End Sub
 
         ''' <summary>
-        ''' From now on a CUSTOM_MESSAGE from the reader decodes into CUSTOM_MESSAGE (vendor ID,
-        ''' subtype, data) instead of a plain Message.
+        ''' From now on a CUSTOM_MESSAGE from the reader decodes into CUSTOM_MESSAGE instead of a
+        ''' plain Message.
         ''' </summary>
         Public Shared Sub Register()
             Message.Register(MessageType.CUSTOM_MESSAGE, Function() New CUSTOM_MESSAGE())
@@ -26,8 +26,8 @@ Namespace RFID.Motorola.LLRP
         End Sub
 
         ''' <summary>
-        ''' From now on a Custom parameter from the reader decodes into Custom (vendor ID, subtype,
-        ''' data) instead of a plain Parameter.
+        ''' From now on a Custom parameter from the reader decodes into Custom instead of a plain
+        ''' Parameter.
         ''' </summary>
         Public Shared Sub Register()
             Parameter.Register(ParameterType.Custom, Function() New Custom())
