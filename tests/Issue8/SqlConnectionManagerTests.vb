@@ -94,6 +94,9 @@ Namespace SqlServer
             Execute("INSERT INTO Counted VALUES (@One), (@One), (@One)", SqlConnectionManager.AsSqlParameter("@One", 1))
             Assert.Equal(3, mDb.ExecuteNonQuery("DELETE FROM Counted"))
             Assert.Equal(0, mDb.ExecuteNonQuery("DELETE FROM Missing"))
+            Assert.Equal(0, Execute("DELETE FROM Gone"))
+            Assert.Contains(mLog.Lines, Function(Line) Line.EndsWith("CommandText = DELETE FROM Missing"))
+            Assert.Contains(mLog.Lines, Function(Line) Line.EndsWith("CommandText = DELETE FROM Gone"))
         End Sub
 
         <Fact>

@@ -19,6 +19,8 @@ Namespace Library
                 Assert.True(ByAddress.Connected)
                 SetKeepAlive(ByAddress, 30000, 1000)
                 Assert.NotEqual(0, CInt(ByAddress.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive)))
+                SetKeepAlive(ByAddress, 60000, 5000)
+                Assert.NotEqual(0, CInt(ByAddress.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive)))
                 ByAddress.Close()
                 Dim ByName As Socket = NewSocket()
                 Assert.True(SocketConnect(ByName, "127.0.0.1", Port))

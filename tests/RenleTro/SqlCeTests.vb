@@ -76,6 +76,15 @@ Namespace Library
             Assert.Equal("''", SqlCeConnectionManager.AsValueString(CStr(Nothing), 20, False))
             Assert.Equal("'2020-05-06T07:08:09.000'", SqlCeConnectionManager.AsValueString(New DateTime(2020, 5, 6, 7, 8, 9)))
             Assert.Equal("NULL", SqlCeConnectionManager.AsValueString(DateTime.MinValue, , True))
+            ' Both managers' literals read the same under a culture that writes a decimal comma.
+            Dim Previous As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Assert.Equal("2.5", SqlCeConnectionManager.AsValueString(2.5))
+                Assert.Equal("2.5", SqlConnectionManager.AsValueString(2.5))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = Previous
+            End Try
         End Sub
 
         <Fact>

@@ -61,12 +61,12 @@ Namespace Communications
             Dim Params(11) As Byte '12 Bytes
 
             Dim KeepAliveValue As UInteger
-            ' Only the exact pair 30000 and 1000 writes 1 in the first field. For 60000 and 5000
-            ' the buffer holds 0, 60000, 5000.
+            ' The first field is the on/off switch, so it is 1 for every pair: for 60000 and 5000
+            ' the buffer holds 1, 60000, 5000.
             If ((Timeout_ms = 30000) And (Interval_ms = 1000)) Then
                 KeepAliveValue = 1 'If Timeout & Interval are the defaults treat this as a boolean switch
             Else
-                KeepAliveValue = 0 'If Timeout & Setting are not the "default" value then treat as having values
+                KeepAliveValue = 1 'If Timeout & Setting are not the "default" value then treat as having values
             End If
 
             ' Three 32-bit values at offsets 0, 4 and 8, in machine byte order.

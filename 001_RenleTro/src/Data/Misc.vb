@@ -55,7 +55,7 @@ Namespace Data
                     Param.SourceColumn = colname
                     Param.ParameterName = paramname
 
-                    If TypeOf Row("DataType") Is DateTime Then 'work around for sql server ce datetime default value problem
+                    If Row("DataType") Is GetType(DateTime) Then 'work around for sql server ce datetime default value problem
                         Param.DbType = System.Data.DbType.DateTime
                     End If
                     If CType(Row("DataTypeName"), String) = "datetime" Then 'work around for sql server ce datetime default value problem

@@ -234,7 +234,7 @@ Public MustInherit Class SqlCeConnectionManager
     End Function
 
     Public Shared Function AsValueString(DblVal As Double) As String
-        Return DblVal.ToString()
+        Return DblVal.ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Public Shared Function AsValueString(LongVal As Long) As String

@@ -89,7 +89,7 @@ Namespace Data
 						sc.CommandText = CmdText
 						rval = sc.ExecuteNonQuery
 					Catch ex As SqlException
-
+						LogException(ex, CmdText)
 					Catch ex As Exception
 						LogException(ex, CmdText)
 					End Try
@@ -113,7 +113,7 @@ Namespace Data
 						SqlCmd.CommandText = CmdText
 						rval = SqlCmd.ExecuteNonQuery
 					Catch ex As SqlException
-
+						LogException(ex, CmdText)
 					Catch ex As Exception
 						LogException(ex, CmdText)
 					End Try
@@ -285,7 +285,7 @@ Namespace Data
 		''' <summary>
 		''' Builds literal SQL text. Truncation happens before quotes are doubled, so O'Brien
 		''' becomes 'O''Brien', and the quoted text can run longer than MaxLength. With AllowNulls
-		''' False, Nothing yields an empty string, which adds nothing to the statement.
+		''' False, Nothing yields the empty string literal ''.
 		''' </summary>
 		Public Shared Function AsValueString(ByVal StrVal As String, ByVal MaxLength As Integer, ByVal AllowNulls As Boolean) As String
 			Dim rval As String = String.Empty
@@ -298,7 +298,7 @@ Namespace Data
                 If AllowNulls = True Then
                     rval = NullKeyword
                 Else
-                    rval = String.Empty
+                    rval = "''"
                 End If
 			End If
 			Return rval
@@ -312,7 +312,7 @@ Namespace Data
                 If AllowNulls = True Then
                     rval = NullKeyword
                 Else
-                    rval = String.Empty
+                    rval = "''"
                 End If
             End If
 			Return rval
@@ -328,7 +328,7 @@ Namespace Data
 		End Function
 
 		Public Shared Function AsValueString(ByVal DblVal As Double) As String
-			Return DblVal.ToString
+			Return DblVal.ToString(Globalization.CultureInfo.InvariantCulture)
 		End Function
 
 		Public Shared Function AsValueString(ByVal LongVal As Long) As String
