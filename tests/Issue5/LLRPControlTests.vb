@@ -44,6 +44,7 @@ Namespace Issue5
                 AddHandler RFIDTagsRead, Sub(s, l) Events.Add({"Tags", l})
                 AddHandler WriteDataResponse, Sub(s, ok, d, m) Events.Add({"Write", ok, If(d Is Nothing, Nothing, d.ToString()), m})
                 AddHandler KillTagResponse, Sub(s, t, ok, m) Events.Add({"Kill", ok, If(t Is Nothing, Nothing, t.ToString()), m})
+                AddHandler StatusChange, Sub(s, st) Events.Add({"State", st})
                 AppLogger.Add(Log)
                 Start()
             End Sub
@@ -68,6 +69,13 @@ Namespace Issue5
 
             Public Function ReadEpcs() As String()
                 ReadTag(300)
+                Return TakeEpcs()
+            End Function
+
+            ''' <summary>
+            ''' The EPCs of the next RFIDTagsRead.
+            ''' </summary>
+            Public Function TakeEpcs() As String()
                 Return DirectCast(Take("Tags")(1), List(Of TagActivity)).Select(Function(t) t.EPCTag.ToString()).ToArray()
             End Function
 
@@ -82,7 +90,9 @@ Namespace Issue5
             mReader.SetTags("1 -50 " & EPC_A)
             Dim Ctrl As New Control(1)
             Try
+                Assert.Equal({"State", LLRPControl.CtrlState.Initializing}, Ctrl.Take("State"))
                 Assert.Equal({"Connection", True}, Ctrl.Take("Connection"))
+                Assert.Equal({"State", LLRPControl.CtrlState.Idle}, Ctrl.Take("State"))
                 Assert.Equal(4, Ctrl.NumAntennas)
                 Assert.NotEqual("N/A", Ctrl.FirmwareVersion)
                 Assert.Equal(21, Ctrl.PowerLevels)
@@ -103,6 +113,16 @@ Namespace Issue5
             Dim Ctrl As New Control(1, 2)
             Try
                 Assert.Equal({EPC_A, EPC_B}, Ctrl.ReadEpcs())
+
+                ' The trigger's inventory reads them too.
+                Ctrl.StartReadTag(0)
+                Assert.Equal({EPC_A, EPC_B}, Ctrl.TakeEpcs())
+                Assert.True(Ctrl.StopReadTagWithWait())
+
+                ' An empty field is no kill failure.
+                mReader.SetTags()
+                Ctrl.ReadTag(300)
+                Assert.Null(Ctrl.Take("Kill", 1500))
             Finally
                 Ctrl.Close()
             End Try
@@ -166,6 +186,10 @@ Namespace Issue5
                 Ctrl.StartKillTag(300, 1, Epc(EPC_B))
                 Assert.Equal({"Kill", False, Nothing, "No_Response_From_Tag"}, Ctrl.Take("Kill"))
                 Assert.Single(mReader.Tags())
+
+                mReader.SetTags()
+                Ctrl.StartKillTag(300, 1, Epc(EPC_B))
+                Assert.Equal({"Kill", False, Nothing, "No tag found"}, Ctrl.Take("Kill"))
             Finally
                 Ctrl.Close()
             End Try

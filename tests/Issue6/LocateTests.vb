@@ -62,5 +62,20 @@ Namespace Issue6
                 Console.SetOut(Previous)
             End Try
         End Sub
+
+        <Fact>
+        Public Sub LocateIsOffWhenNoReaderAnswers()
+            mReader.Stop()
+            Dim Form As New frmLocate
+            Try
+                Form.Show()
+                System.Windows.Forms.Application.DoEvents()
+                Assert.False(Form.LocateButton.Enabled)
+            Finally
+                Form.Close()
+                Form.Dispose()
+                mReader.Start()
+            End Try
+        End Sub
     End Class
 End Namespace

@@ -109,6 +109,10 @@ Namespace Issue7
         <Fact>
         Public Sub TrailerTakesContainersOnceTrailerAndShipmentAreSet()
             Dim inv As New TrailerInv
+            Assert.True(inv.CanProcessInventoryDate)
+            Assert.False(inv.CanProcessTrailerNbr)
+            Assert.False(New TrailerInv("T1", "S1", "C1", Nothing).CanProcessContainers)
+
             inv.InventoryDate = Now
             Assert.True(inv.CanProcessTrailerNbr)
             Assert.False(inv.CanProcessInventoryDate)
@@ -125,17 +129,15 @@ Namespace Issue7
         End Sub
 
         <Fact>
-        Public Sub LocationsAreTakenOnlyUntilASiteIsSet()
+        Public Sub ASiteIsTakenOnceAndTruckLocationsOnlyAfterIt()
             Dim inv As New LocationInventory
             Assert.True(inv.CanProcessContainers)
             Assert.True(inv.CanProcessLocationLevel1)
-
-            inv.CurrentLocationLevel2 = "TRUCK1"
-            Assert.True(inv.CanProcessLocationLevel2)
+            Assert.False(inv.CanProcessLocationLevel2)
 
             inv.CurrentLocationLevel1 = "SITE1"
             Assert.False(inv.CanProcessLocationLevel1)
-            Assert.False(inv.CanProcessLocationLevel2)
+            Assert.True(inv.CanProcessLocationLevel2)
             Assert.True(inv.CanProcessContainers)
         End Sub
 

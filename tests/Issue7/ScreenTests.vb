@@ -204,11 +204,13 @@ Namespace Issue7
 
         ''' <summary>
         ''' The three screens fail in OnLoad at New DBManager, whose file name is hidden (Nothing).
-        ''' Mono hands the exception to Application.ThreadException; the screen is then closed.
+        ''' Mono hands the exception to Application.ThreadException; the screen then closes without
+        ''' a message about saving what it never read.
         ''' </summary>
         <Fact>
         Public Sub DatabaseScreensStopAtTheHiddenDatabaseName()
             Dim Failures As New List(Of Exception)
+            Dim Messages As New List(Of String)
             Dim Handler As New Threading.ThreadExceptionEventHandler(Sub(s, e) Failures.Add(e.Exception))
             AddHandler Application.ThreadException, Handler
             Try
@@ -220,7 +222,10 @@ Namespace Issue7
                                 Dim Closing As Boolean = False
                                 WhileModal(Sub() Screen.ShowDialog(),
                                            Sub()
-                                               If DismissMessage() Is Nothing AndAlso Not Closing Then
+                                               Dim Message As String = DismissMessage()
+                                               If Message IsNot Nothing Then
+                                                   Messages.Add(Message)
+                                               ElseIf Not Closing Then
                                                    Closing = True
                                                    Screen.BeginInvoke(New Action(AddressOf Screen.Close))
                                                End If
@@ -229,6 +234,7 @@ Namespace Issue7
                         End Sub)
                     Dim Failure As ArgumentNullException = Assert.IsType(Of ArgumentNullException)(Assert.Single(Failures))
                     Assert.Contains("Galaxy_Track.DBManager..ctor", Failure.StackTrace)
+                    Assert.Empty(Messages)
                 Next
             Finally
                 RemoveHandler Application.ThreadException, Handler

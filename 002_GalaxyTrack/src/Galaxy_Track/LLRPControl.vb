@@ -1407,8 +1407,8 @@ Public Class LLRPControl
 
         If mCurrentState <> NewState Then
             ' Handlers are raised only on a real change. They run before mCurrentState is
-            ' assigned, and the value passed to them is the one held at that moment.
-            RaiseEvent StatusChange(Me, mCurrentState)
+            ' assigned, and the value passed to them is the new state.
+            RaiseEvent StatusChange(Me, NewState)
 
         End If
         mCurrentState = NewState
@@ -1603,7 +1603,7 @@ Public Class LLRPControl
 
                             Case IdentificationType.MACAddress
                                 mId = String.Format( _
-                                    "MAC Address - {0}", _
+                                    "MAC Address - {1}", _
                                       Ident.ReaderID.Count * 4, _
                                       ArrayEx.AsString(Of Byte)(Ident.ReaderID.ToArray(), ":", "") _
                                 )
@@ -1751,7 +1751,7 @@ Public Class LLRPControl
         Dim rxSentivityIdx As UInt16 = mRxSensitivityList.GetRxSensitivityIndex(mRxSensitivity_dBm)
 
         Dim antenna As New AntennaConfiguration(0)
-        antenna.RFReceiver.Add(New RFReceiver(0))
+        antenna.RFReceiver.Add(New RFReceiver(rxSentivityIdx))
         antenna.RFTransmitter.Add(New RFTransmitter(5, 1, TxPowerIndex))
 
         Dim c1g2 As New C1G2InventoryCommand(False)
@@ -2256,8 +2256,8 @@ Public Class LLRPControl
             Dim TagActivityList As New List(Of TagActivity)
 
             'Check Read Tag Started
-            If TRDList.Count = 0 AndAlso mCurrentState = CtrlState.ReadingTag Then
-                ' An empty report while ReadingTag goes through the kill response path. That path
+            If TRDList.Count = 0 AndAlso mCurrentState = CtrlState.KillingTag Then
+                ' An empty report while KillingTag goes through the kill response path. That path
                 ' queues TagKillFailed "No tag found" and then CancelKillTag, which returns the
                 ' state to Idle.
                 HandleKillTagResponse(Nothing, Nothing, Nothing)
@@ -2367,11 +2367,11 @@ Public Class LLRPControl
                     ' This is reached for every report in the write states that carries no write
                     ' result.
                     HandleWriteTagRead(TagActivityList)
-                Case CtrlState.ReadingTag
+                Case CtrlState.ReadingTag, CtrlState.Inventory
                     ' TagsRead is queued rather than raised here, so RFIDTagsRead fires after any
-                    ' events already waiting. Inventory reads are collected but never raised.
+                    ' events already waiting.
                     mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.TagsRead, TagActivityList))
-                Case CtrlState.FinishRecodingTag, CtrlState.RecodingTag, CtrlState.KillingTag, CtrlState.Inventory
+                Case CtrlState.FinishRecodingTag, CtrlState.RecodingTag, CtrlState.KillingTag
 
             End Select
 
@@ -2509,6 +2509,8 @@ Public Class LLRPControl
         ' Enable ROSpec
         ok = mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
 
+        ' Start ROSpec: its start trigger is Null
+        ok = mLLRPComm.StartROSpec(mROSpec.ROSpecID)
 
         ' Done
         Return ok

@@ -22,8 +22,8 @@ Public Class LocationInventory
 
     Public ReadOnly Property CanProcessLocationLevel2() As Boolean
         Get
-            ' True only while no Level 1 location is set; the Level 2 value plays no part here.
-            Return (String.IsNullOrEmpty(Me.CurrentLocationLevel1) = True)
+            ' True only once a Level 1 location is set; the Level 2 value plays no part here.
+            Return (String.IsNullOrEmpty(Me.CurrentLocationLevel1) = False)
         End Get
     End Property
 

@@ -25,7 +25,7 @@ Public Class TrailerInv
         'Scanning of Containers is only allowed if the Trailer, Shipment, and Invoice Date
         'have been scanned
         Get
-            If String.IsNullOrEmpty(Me.TrailerNbr) OrElse String.IsNullOrEmpty(Me.ShipmentNbr) OrElse String.IsNullOrEmpty(Me.InventoryDate.ToShortDateString) Then
+            If String.IsNullOrEmpty(Me.TrailerNbr) OrElse String.IsNullOrEmpty(Me.ShipmentNbr) OrElse Me.InventoryDate = Nothing Then
                 Return False
             Else
                 Return True
@@ -45,13 +45,13 @@ Public Class TrailerInv
     Public ReadOnly Property CanProcessTrailerNbr() As Boolean
         Get
             ' Steps run in order: inventory date, trailer, shipment, then containers.
-            Return (String.IsNullOrEmpty(CType(Me.InventoryDate, String)) = False)
+            Return (Me.InventoryDate <> Nothing)
         End Get
     End Property
 
     Public ReadOnly Property CanProcessInventoryDate() As Boolean
         Get
-            Return String.IsNullOrEmpty(CType(Me.InventoryDate, String))
+            Return (Me.InventoryDate = Nothing)
         End Get
     End Property
 

@@ -97,6 +97,7 @@ Public Class frmConfig
         Settings.InitalPower = CDbl(InitPowerBox.Text)
 
         Dim err As Boolean = Settings.SaveReaderDataToFile()
+        If Not err Then MessageBox.Show("The settings could not be saved.", "Configuration", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
     End Sub
 
 #End Region

@@ -370,9 +370,8 @@ Public Class frmInitContainer
                 ' change barcode image to validate image
                 Me._picScanBarcode.Image = Me.ImageList1.Images(0)
                 Me._picRescanBarcode.Image = Me.ImageList1.Images(1)
-                ' This enables the button without checking the validator. A later ControlValidated
-                ' event sets Enabled again from AllControlsAreValid.
-                Me._btnWriteTag2.Enabled = True
+                ' The button is enabled only if the scanned value passed the validator.
+                Me._btnWriteTag2.Enabled = Me.mValidator.AllControlsAreValid
             Case Else
         End Select
     End Sub

@@ -351,7 +351,7 @@ Public Class frmInvTrl
 
     Private Sub mnuStop_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _mnuStop.Click
 
-        m_RfidDev.StopReadTag()
+        If m_RfidDev IsNot Nothing Then m_RfidDev.StopReadTag()
 
         _lblReaderStatus.BackColor = Color.DarkGreen
 
@@ -400,6 +400,9 @@ Public Class frmInvTrl
     Private Sub SaveAllTrailers()
 
         Dim oTrailer As TrailerInv = Nothing
+
+        ' Nothing was listed if OnLoad stopped before the list was made.
+        If m_oContainerList Is Nothing Then Exit Sub
 
         Try
 

@@ -96,13 +96,16 @@ Public Class frmInventory
 
         Try
             'Write contents of locationinventory to DB
-            For Each singleItem As TagLocation In mLocationInventory.TagList.Values()
-                ' A False result is only logged and the loop continues. An exception stops the
-                ' loop and leaves the remaining items unwritten.
-                If Not mDBMgr.UpsertItem(singleItem) Then
-                    AppLogger.LogMsg(LogLevel.Info, "Already Scanned Container Id: {0}", singleItem.ContainerId)
-                End If
-            Next
+            ' Nothing was counted if OnLoad stopped before the inventory was made.
+            If mLocationInventory IsNot Nothing Then
+                For Each singleItem As TagLocation In mLocationInventory.TagList.Values()
+                    ' A False result is only logged and the loop continues. An exception stops the
+                    ' loop and leaves the remaining items unwritten.
+                    If Not mDBMgr.UpsertItem(singleItem) Then
+                        AppLogger.LogMsg(LogLevel.Info, "Already Scanned Container Id: {0}", singleItem.ContainerId)
+                    End If
+                Next
+            End If
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "Write Inventory to DB Failed: {0}", ex.Message)
             MessageBox.Show("Failure writing information to database." & ex.Message, "DB Error", _
@@ -269,7 +272,8 @@ Public Class frmInventory
                         UpsertTagList(decodeEpc, item)
                     Case CodeHelper.CodeVersion.Version0, CodeHelper.CodeVersion.Version1
                         ''Parse out the context identifieer which is returned as the first token in the string
-                        prevContextStrId = CType(epcBytes(0), String)
+                        ' Version 0 names a level 1 location ("L1"), version 1 a level 2 one ("L2").
+                        prevContextStrId = "L" & (CInt(CType(epcBytes(0), String)) + 1)
                         ' Everything after the first character, with leading zeros removed,
                         ' becomes the location value.
                         decodeEpc = epcBytes.Substring(1).TrimStart("0"c)
@@ -348,8 +352,8 @@ Public Class frmInventory
         ReaderStatusLabel.BackColor = Drawing.Color.DarkGreen
         mEnableTrigger = False
         StopMenuItem.Enabled = False
-        ' If a write fails, the list is still discarded below, so unwritten items are lost. Items
-        ' saved here are not written again on close.
+        ' If a write fails, the list is kept and Stop enabled again, so Stop or close writes it
+        ' again. Once every item is saved the list is emptied, so close does not write them again.
         Try
             'Save Items in Inventory into the Database then cleanup LocationInventory
             For Each singleItem As TagLocation In mLocationInventory.TagList.Values()
@@ -361,6 +365,8 @@ Public Class frmInventory
             AppLogger.LogMsg(LogLevel.Error, "Write Inventory to DB Failed: {0}", ex.Message)
             MessageBox.Show("Failure writing information to database." & ex.Message, "DB Error", _
                             MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+            StopMenuItem.Enabled = True
+            Exit Sub
         End Try
         ''Cleanup Location Inventory
         mLocationInventory = New LocationInventory

@@ -16,6 +16,8 @@ Public Class frmLocate
 
         Dim conn As Boolean = InitReader()
         Dim audioConnect As Boolean = InitAudio()
+        ' Locating needs the reader.
+        LocateButton.Enabled = conn
 
         ' The callback runs on a thread-pool thread, so TimerExpire uses only the audio controller
         ' and no controls.
@@ -227,7 +229,7 @@ Public Class frmLocate
     Private Sub TagTimeoutTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TagTimeoutTimer.Tick
         Me.TagTimeoutTimer.Enabled = False
 
-        _tagTimer.Change(-1, 60000)
+        _tagTimer.Change(60000, 60000)
         ' 75 is the same idle value the bar gets at load.
         Me.SignalBar.Value = 75
     End Sub
