@@ -4,7 +4,7 @@ Imports RenleTro.Logger
 Imports RenleTro.RFID.EPCglobal.TDS
 Imports Tests.Reader
 
-Namespace Issue5
+Namespace GalaxyTrack
     ''' <summary>
     ''' LLRPControl's jobs against the reader stand-in, driven as the forms drive them.
     ''' </summary>

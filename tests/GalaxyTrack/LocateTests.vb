@@ -1,7 +1,7 @@
 Imports Galaxy_Track
 Imports Tests.Reader
 
-Namespace Issue6
+Namespace GalaxyTrack
     <Collection("Reader")>
     Public Class LocateTests
         ' The tag of container "TYH12345" as frmLocate.ConvertTagID names it: ASCII "11000000TYH12345".

@@ -2,7 +2,7 @@ Imports Galaxy_Track
 Imports Resources
 Imports RenleTro.RFID.EPCglobal.TDS
 
-Namespace Issue7
+Namespace GalaxyTrack
     Public Class AppRulesTests
 
         ''' <summary>

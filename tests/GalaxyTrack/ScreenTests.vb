@@ -4,7 +4,7 @@ Imports Galaxy_Track
 Imports Resources
 Imports RenleTro.Logger
 
-Namespace Issue7
+Namespace GalaxyTrack
     ''' <summary>
     ''' The program's screens as frmMain opens them, against the reader stand-in.
     ''' </summary>
