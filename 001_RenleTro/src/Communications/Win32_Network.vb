@@ -35,7 +35,6 @@ Namespace Communications
         ''' address is tried. A failed lookup is not caught here and reaches the caller.
         ''' </summary>
         Public Function SocketConnect(ByRef NewSocket As Net.Sockets.Socket, ByVal Host As String, ByVal Port As Int32, Optional ByVal Timeout_ms As Int32 = 1000) As Boolean
-            Dim Result As Boolean = False
             Dim HostAddress As Net.IPAddress = Nothing
             Try
                 HostAddress = Net.IPAddress.Parse(Host)
@@ -43,7 +42,7 @@ Namespace Communications
                 'do nothing
             End Try
             If HostAddress Is Nothing Then
-                'Get the from the host name if the parse failed
+                'Get the address from the host name if the parse failed
                 Dim IpList() As Net.IPAddress = Net.Dns.GetHostEntry(Host).AddressList
                 If (Not IpList Is Nothing) AndAlso (IpList.Length > 0) Then
                     HostAddress = IpList(0)
@@ -52,7 +51,7 @@ Namespace Communications
             If Not HostAddress Is Nothing Then
                 Return SocketConnect(NewSocket, HostAddress, Port, Timeout_ms)
             End If
-            Return Result
+            Return False
         End Function
 
         ' Set/Change Socket KeepAlive
@@ -60,14 +59,7 @@ Namespace Communications
 
             Dim Params(11) As Byte '12 Bytes
 
-            Dim KeepAliveValue As UInteger
-            ' The first field is the on/off switch, so it is 1 for every pair: for 60000 and 5000
-            ' the buffer holds 1, 60000, 5000.
-            If ((Timeout_ms = 30000) And (Interval_ms = 1000)) Then
-                KeepAliveValue = 1 'If Timeout & Interval are the defaults treat this as a boolean switch
-            Else
-                KeepAliveValue = 1 'If Timeout & Setting are not the "default" value then treat as having values
-            End If
+            Dim KeepAliveValue As UInteger = 1 ' the on/off switch: keep-alive on, with these timings
 
             ' Three 32-bit values at offsets 0, 4 and 8, in machine byte order.
             Array.Copy(BitConverter.GetBytes(KeepAliveValue), 0, Params, 0, 4)
@@ -76,9 +68,7 @@ Namespace Communications
 
             Dim ReturnArray As Byte() = New Byte(3) {}
 
-            Const IOControlCode As Int32 = &H98000004
-
-            Sock.IOControl(IOControlCode, Params, ReturnArray)
+            Sock.IOControl(Net.Sockets.IOControlCode.KeepAliveValues, Params, ReturnArray)
 
         End Sub
 
@@ -91,27 +81,27 @@ Namespace Communications
         Public Function StringSplit(ByVal thisString As String, ByVal separator As String) As String()
             If String.IsNullOrEmpty(thisString) Then Return Nothing
             If String.IsNullOrEmpty(separator) Then Return New String() {thisString}
-            Dim SeparatorLength As Integer
+            Dim PartLength As Integer
             Dim DataList As New List(Of String)
-            Dim serachfromindex As Integer
+            Dim SearchFromIndex As Integer
 
 
-            serachfromindex = 0
-            Dim SeparatorIndex As Integer = thisString.IndexOf(separator, serachfromindex)
+            SearchFromIndex = 0
+            Dim SeparatorIndex As Integer = thisString.IndexOf(separator, SearchFromIndex)
             Do Until SeparatorIndex = -1
-                SeparatorLength = SeparatorIndex - serachfromindex
-                DataList.Add(thisString.Substring(serachfromindex, SeparatorLength))
-                serachfromindex = SeparatorIndex + separator.Length
-                SeparatorIndex = thisString.IndexOf(separator, serachfromindex)
+                PartLength = SeparatorIndex - SearchFromIndex
+                DataList.Add(thisString.Substring(SearchFromIndex, PartLength))
+                SearchFromIndex = SeparatorIndex + separator.Length
+                SeparatorIndex = thisString.IndexOf(separator, SearchFromIndex)
             Loop
-            SeparatorLength = thisString.Length - serachfromindex
-            DataList.Add(thisString.Substring(serachfromindex, SeparatorLength))
-            Dim arradd(DataList.Count - 1) As String
+            PartLength = thisString.Length - SearchFromIndex
+            DataList.Add(thisString.Substring(SearchFromIndex, PartLength))
+            Dim Parts(DataList.Count - 1) As String
             Dim intloopcount As Integer
             For intloopcount = 0 To DataList.Count - 1
-                arradd(intloopcount) = DataList.Item(intloopcount).ToString
+                Parts(intloopcount) = DataList.Item(intloopcount)
             Next
-            Return arradd
+            Return Parts
         End Function
 
     End Module
@@ -127,15 +117,15 @@ Namespace Communications
         Private Const REGEX_COM_PORT As String = "\ACOM[0-9]{1,3}\Z"
 
         Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements System.Collections.IComparer.Compare
-            Dim icomet1 As Integer
-            Dim icomet2 As Integer
-            Dim scomet1 As String = CType(x, String)
-            Dim scomet2 As String = CType(y, String)
-            If Not Text.RegularExpressions.Regex.IsMatch(scomet1, REGEX_COM_PORT) Then Return 0
-            If Not Text.RegularExpressions.Regex.IsMatch(scomet2, REGEX_COM_PORT) Then Return 0
-            icomet1 = CType(scomet1.Substring(3), Integer)
-            icomet2 = CType(scomet2.Substring(3), Integer)
-            Return icomet1.CompareTo(icomet2)
+            Dim PortNumber1 As Integer
+            Dim PortNumber2 As Integer
+            Dim PortName1 As String = CType(x, String)
+            Dim PortName2 As String = CType(y, String)
+            If Not Text.RegularExpressions.Regex.IsMatch(PortName1, REGEX_COM_PORT) Then Return 0
+            If Not Text.RegularExpressions.Regex.IsMatch(PortName2, REGEX_COM_PORT) Then Return 0
+            PortNumber1 = CType(PortName1.Substring(3), Integer)
+            PortNumber2 = CType(PortName2.Substring(3), Integer)
+            Return PortNumber1.CompareTo(PortNumber2)
         End Function
     End Class
 End Namespace

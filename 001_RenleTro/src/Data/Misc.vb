@@ -16,8 +16,7 @@ Namespace Data
                 If Regex.Match(SqlConnectionString, "(?<=Connect Timeout=)[0-9]+", RegexOptions.IgnoreCase).Success Then
                     Return Regex.Replace(SqlConnectionString, "(?<=Connect Timeout=)[0-9]+", ConnectionTimeout.ToString, RegexOptions.IgnoreCase)
                 Else
-                    Dim TmpString As String = Regex.Replace(SqlConnectionString, ";$", "")
-                    Return TmpString + ";" + strConnectTimout
+                    Return Regex.Replace(SqlConnectionString, ";$", "") + ";" + strConnectTimout
                 End If
             Catch
                 Return SqlConnectionString

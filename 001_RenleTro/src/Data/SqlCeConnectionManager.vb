@@ -1,6 +1,7 @@
 Imports System.Data.SqlServerCe
 
 Imports RenleTro.Logger
+Imports RenleTro.General
 
 Namespace Data
 Public MustInherit Class SqlCeConnectionManager
@@ -203,7 +204,7 @@ Public MustInherit Class SqlCeConnectionManager
             ReturnValue = "'" & StrVal.Replace("'", "''") & "'"
         Else
             If AllowNulls Then
-                ReturnValue = "NULL"
+                ReturnValue = NullKeyword
             Else
                 ReturnValue = "''"
             End If
@@ -216,7 +217,7 @@ Public MustInherit Class SqlCeConnectionManager
             ReturnValue = "'" & CStr(CharVal).Replace("'", "''") & "'"
         Else
             If AllowNulls Then
-                ReturnValue = "NULL"
+                ReturnValue = NullKeyword
             Else
                 ReturnValue = "''"
             End If
@@ -226,7 +227,7 @@ Public MustInherit Class SqlCeConnectionManager
     End Function
     Public Shared Function AsValueString(BoolVal As Boolean) As String
         ' Booleans are written as 1 or 0, not as TRUE or FALSE.
-        Return CStr(IIf(BoolVal, 1, 0))
+        Return If(BoolVal, "1", "0")
     End Function
 
     Public Shared Function AsValueString(IntVal As Integer) As String
@@ -254,7 +255,7 @@ Public MustInherit Class SqlCeConnectionManager
             ' When AllowNull is set, DateTime.MinValue stands for NULL. Otherwise MinValue is
             ' written out as a normal date literal.
             If DateTimeVal = DateTime.MinValue Then
-                Return "NULL"
+                Return NullKeyword
             End If
         End If
         Return "'" & DateTimeVal.ToString(DateFmt) & "'"
@@ -308,10 +309,10 @@ Public MustInherit Class SqlCeConnectionManager
             ' if one was given.
             AppLogger.LogMsg(LogLevel.LOG_ERROR, LogMsg.DB_SqlCompactException, SqlCEEx.Errors.Count)
             Dim SqlError As SqlCeError
-            Dim ErrorNums As Integer = 0
+            Dim ErrorIndex As Integer = 0
             For Each SqlError In SqlCEEx.Errors
-                AppLogger.LogMsg(LogLevel.LOG_ERROR, LogMsg.SqlCompactErrorDetail, ErrorNums, SqlError.HResult, SqlError.NativeError, SqlError.Message)
-                ErrorNums += 1
+                AppLogger.LogMsg(LogLevel.LOG_ERROR, LogMsg.SqlCompactErrorDetail, ErrorIndex, SqlError.HResult, SqlError.NativeError, SqlError.Message)
+                ErrorIndex += 1
             Next
             If CmdText IsNot Nothing Then
                 AppLogger.LogMsg(LogLevel.LOG_ERROR, LogMsg.SqlCompactCmdText, CmdText)

@@ -20,17 +20,15 @@ Namespace Data
         'Is the database connection good?
 		Public ReadOnly Property IsOpen() As Boolean
 			Get
-				' Returns Integer literals that convert to Boolean: 0 gives False and 1 gives
-				' True.
 				If mSqlConnection Is Nothing OrElse mSqlConnection.State <> ConnectionState.Open Then
-					Return 0
+					Return False
 				End If
-				Return 1
+				Return True
 			End Get
 		End Property
 
         'Open the database connection
-		Public Sub OpenDatabase(ByVal ConnectionString As String, Optional ByVal ConnnectionTimeout As Integer = 5)
+		Public Sub OpenDatabase(ByVal ConnectionString As String, Optional ByVal ConnectionTimeout As Integer = 5)
 			' Any previous connection is closed first, so one instance never holds two open
 			' connections.
 			If Not mSqlConnection Is Nothing Then
@@ -40,7 +38,7 @@ Namespace Data
 
 			' The timeout goes through Misc.SetSqlConnectTimeout before the connection is built,
 			' with a default of 5.
-			ConnectionString = Misc.SetSqlConnectTimeout(ConnectionString, ConnnectionTimeout)
+			ConnectionString = Misc.SetSqlConnectTimeout(ConnectionString, ConnectionTimeout)
 
 			Try
 				mSqlConnection = New SqlConnection(ConnectionString)
@@ -79,12 +77,10 @@ Namespace Data
 
 			SyncLock mLockObject
 				Dim Retry As Boolean = True
-				Dim RetryCount As Integer = 0
 
 				Do
 					Retry = False
 					Try
-						RetryCount += 1
 						Dim sc As SqlCommand = mSqlConnection.CreateCommand
 						sc.CommandText = CmdText
 						rval = sc.ExecuteNonQuery
@@ -104,12 +100,10 @@ Namespace Data
 
 			SyncLock mLockObject
 				Dim Retry As Boolean = True
-				Dim RetryCount As Integer = 0
 
 				Do
 					Retry = False
 					Try
-						RetryCount += 1
 						SqlCmd.CommandText = CmdText
 						rval = SqlCmd.ExecuteNonQuery
 					Catch ex As SqlException
@@ -261,7 +255,7 @@ Namespace Data
 		''' DateTime.MinValue stands for NULL only when AllowNull is True. Otherwise it is sent as
 		''' it is.
 		''' </summary>
-		Public Shared Function AsSqlParameter(ByVal ParamName As String, ByVal DateTimeVal As DateTime, Optional ByVal AllowNull As Boolean = 0) As SqlParameter
+		Public Shared Function AsSqlParameter(ByVal ParamName As String, ByVal DateTimeVal As DateTime, Optional ByVal AllowNull As Boolean = False) As SqlParameter
 			If AllowNull Then
                 If DateTimeVal.CompareTo(DateTime.MinValue) = 0 Then
 					Return New SqlParameter(ParamName, DBNull.Value)
@@ -273,7 +267,7 @@ Namespace Data
 		''' <summary>
 		''' TimeSpan.MinValue stands for NULL only when AllowNull is True.
 		''' </summary>
-		Public Shared Function AsSqlParameter(ByVal ParamName As String, ByVal TimeSpanVal As TimeSpan, Optional ByVal AllowNull As Boolean = 0) As SqlParameter
+		Public Shared Function AsSqlParameter(ByVal ParamName As String, ByVal TimeSpanVal As TimeSpan, Optional ByVal AllowNull As Boolean = False) As SqlParameter
 			If AllowNull Then
                 If TimeSpanVal.CompareTo(TimeSpan.MinValue) = 0 Then
 					Return New SqlParameter(ParamName, DBNull.Value)
@@ -320,7 +314,7 @@ Namespace Data
 
 		Public Shared Function AsValueString(ByVal BoolVal As Boolean) As String
 			' Gives "1" or "0", matching bit columns.
-			Return CType(IIf(BoolVal, 1, 0), String)
+			Return If(BoolVal, "1", "0")
 		End Function
 
 		Public Shared Function AsValueString(ByVal IntVal As Integer) As String
@@ -347,7 +341,7 @@ Namespace Data
 			Return ULongVal.ToString
 		End Function
 
-		Public Shared Function AsValueString(ByVal DateTimeVal As DateTime, Optional ByVal DateFmt As String = FULL_DATETIME_FORMAT, Optional ByVal AllowNull As Boolean = 0) As String
+		Public Shared Function AsValueString(ByVal DateTimeVal As DateTime, Optional ByVal DateFmt As String = FULL_DATETIME_FORMAT, Optional ByVal AllowNull As Boolean = False) As String
 			If AllowNull Then
                 If DateTime.Compare(DateTimeVal, DateTime.MinValue) = 0 Then
 					Return NullKeyword
@@ -362,7 +356,7 @@ Namespace Data
 		''' Only DBNull maps to NULLValue. Any other value is cast directly and throws if the type
 		''' does not match.
 		''' </summary>
-		Public Shared Function GetStringValue(ByVal Item As Object, ByVal NULLValue As String, Optional ByVal TrimValue As Boolean = 0) As String
+		Public Shared Function GetStringValue(ByVal Item As Object, ByVal NULLValue As String, Optional ByVal TrimValue As Boolean = False) As String
 			If Convert.IsDBNull(Item) Then
 				Return NULLValue
 			Else
@@ -431,8 +425,8 @@ Namespace Data
 
 				' One line is logged per server error, indexed from 0, followed by the command
 				' text when one was given.
-				For Each ie As SqlError In e.Errors
-					AppLogger.LogMsg(LogLevel.FATAL, "Index #{0}  State = {1}  Number = {2}  Message = {3}", i, ie.State, ie.Number, ie.Message)
+				For Each SqlErr As SqlError In e.Errors
+					AppLogger.LogMsg(LogLevel.FATAL, "Index #{0}  State = {1}  Number = {2}  Message = {3}", i, SqlErr.State, SqlErr.Number, SqlErr.Message)
 					i += 1
 				Next
 

@@ -71,10 +71,10 @@ Namespace Logger
 		Protected Friend Overrides Function LogMessage(ByVal Timestamp As Date, ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
 			Try
 				System.Diagnostics.Debug.WriteLine(FormatMessage(Timestamp, Level, Fmt, Params))
-				Return 1
+				Return True
 			Catch ex As Exception
 			End Try
-			Return 0
+			Return False
 		End Function
 
 	End Class

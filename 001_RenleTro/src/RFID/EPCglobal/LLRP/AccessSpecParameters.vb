@@ -36,7 +36,7 @@ Namespace RFID.EPCglobal.LLRP
             w.WriteU32(AccessSpecID)
             w.WriteU16(AntennaID)
             w.WriteU8(ProtocolID)
-            w.WriteU8(CByte(CurrentState << 7))
+            w.WriteU8(CurrentState << 7)
             w.WriteU32(ROSpecID)
         End Sub
     End Class
@@ -157,7 +157,7 @@ Namespace RFID.EPCglobal.LLRP
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
             w.WriteU16(OpSpecID)
             w.WriteU32(AccessPassword)
-            w.WriteU8(CByte(MB << 6))
+            w.WriteU8(MB << 6)
             w.WriteU16(WordPointer)
             w.WriteU16Array(WriteData)
         End Sub

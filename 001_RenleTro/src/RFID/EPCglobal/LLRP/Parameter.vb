@@ -161,7 +161,7 @@ Namespace RFID.EPCglobal.LLRP
                 Return
             End If
             Dim Start As Integer = w.Position
-            w.WriteU16(CUShort(mType And &H3FFUS))
+            w.WriteU16(mType And &H3FFUS)
             w.WriteU16(0)
             EncodeFields(w)
             For Each p As Parameter In EncodedParameters()

@@ -280,7 +280,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(CByte(TruncateAction << 6))
+            w.WriteU8(TruncateAction << 6)
         End Sub
     End Class
 
@@ -311,7 +311,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Friend Overrides Sub EncodeFields(ByVal w As LLRPWriter)
-            w.WriteU8(CByte(MB << 6))
+            w.WriteU8(MB << 6)
             w.WriteU16(Pointer)
             w.WriteBitArray(MaskBitCount, TagMask)
         End Sub
