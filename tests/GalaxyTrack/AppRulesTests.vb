@@ -60,7 +60,7 @@ Namespace GalaxyTrack
                     Dim restarted As New PersistentSettings
                     restarted.Load()
                     antennas = CodeHelper.ParseBitString(restarted.AntennaData)
-                    Assert.Equal(CodeHelper.CaseIndexCount, antennas.Length)
+                    Assert.Equal(CodeHelper.FlagCount, antennas.Length)
                     Assert.False(antennas(0))
                     Assert.True(antennas(1))
                     Assert.Equal(25.5, restarted.InitalPower)

@@ -27,8 +27,8 @@ Namespace GalaxyTrack
         End Sub
 
         Private Shared Function Pump(ByVal Done As Func(Of Boolean)) As Boolean
-            Dim Until As Date = Now.AddSeconds(10)
-            Do Until Done() OrElse Now > Until
+            Dim Deadline As Date = Now.AddSeconds(10)
+            Do Until Done() OrElse Now > Deadline
                 Application.DoEvents()
                 Threading.Thread.Sleep(20)
             Loop
@@ -192,8 +192,8 @@ Namespace GalaxyTrack
                             Assert.Equal(25.5, Restarted.InitalPower)
 
                             Assert.Equal("0|", SetLocation(Screen, 0))
-                            Dim Control As LLRPControl = CType(GetType(frmInitLocation).GetField("m_LLRPControl_", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Screen), LLRPControl)
-                            Assert.Equal(25.5, Control.GetAntennaTxPower(1))
+                            Dim ReaderControl As LLRPControl = CType(GetType(frmInitLocation).GetField("m_LLRPControl", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Screen), LLRPControl)
+                            Assert.Equal(25.5, ReaderControl.GetAntennaTxPower(1))
                         Finally
                             Settings.InitalPower = 30.0
                             Screen.Close()

@@ -23,7 +23,7 @@ Namespace Galaxy_Track
         Shared Sub New()
             DataDirectory = Path.GetFullPath(My.Application.PersistentAppDataDirectory)
             If Not Directory.Exists(DataDirectory) Then
-                Dim dirInfo As DirectoryInfo = Directory.CreateDirectory(DataDirectory)
+                Directory.CreateDirectory(DataDirectory)
             End If
         End Sub
 
@@ -31,7 +31,7 @@ Namespace Galaxy_Track
             cDBFilePath = Path.Combine(DataDirectory, StringResources.GetString(3764))
             cConnStr = StringResources.GetString(3813) & cDBFilePath & StringResources.GetString(3838)
             If Not Exists(cDBFilePath) Then
-                Dim created As Boolean = CreateDatabase(cDBFilePath, cConnStr)
+                CreateDatabase(cDBFilePath, cConnStr)
             End If
         End Sub
 
@@ -175,7 +175,7 @@ Namespace Galaxy_Track
 
                 Dim nFolder As String = Path.GetDirectoryName(DataSource)
                 If Not Directory.Exists(nFolder) Then
-                    Dim dirInfo As DirectoryInfo = Directory.CreateDirectory(nFolder)
+                    Directory.CreateDirectory(nFolder)
                 End If
 
                 ce = New SqlCeEngine(ConnectionString)
@@ -186,7 +186,7 @@ Namespace Galaxy_Track
 
                 Dim cm As SqlCeCommand = cn.CreateCommand()
                 cm.CommandText = StringResources.GetString(2701)
-                Dim rows As Integer = cm.ExecuteNonQuery()
+                cm.ExecuteNonQuery()
 
                 cm.CommandText = StringResources.GetString(3069)
                 cm.ExecuteNonQuery()

@@ -73,7 +73,7 @@ Public Class frmConfig
         End If
 
         If Not mFormValidator.IsControlValid(InitPowerBox) Then
-            Dim mResult As DialogResult = MessageBox.Show("Max Initialization Power is out of range.  Must be from 0.0 to 30.0 with two decimal places.", "Configuration", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            MessageBox.Show("Max Initialization Power is out of range.  Must be from 0.0 to 30.0 with two decimal places.", "Configuration", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             InitPowerBox.SelectAll()
             InitPowerBox.Focus()
             Return False
@@ -96,8 +96,7 @@ Public Class frmConfig
         Settings.InventoryPower = CDbl(InventoryPowerBox.Text)
         Settings.InitalPower = CDbl(InitPowerBox.Text)
 
-        Dim err As Boolean = Settings.SaveReaderDataToFile()
-        If Not err Then MessageBox.Show("The settings could not be saved.", "Configuration", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+        If Not Settings.SaveReaderDataToFile() Then MessageBox.Show("The settings could not be saved.", "Configuration", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
     End Sub
 
 #End Region

@@ -33,10 +33,10 @@ Partial Class frmInitContainer
         Me.Label1 = New System.Windows.Forms.Label()
         Me._txtBarcodeValue = New System.Windows.Forms.TextBox()
         Me._txtWriteStatus = New System.Windows.Forms.TextBox()
-        Me._lblReaderStatus2 = New System.Windows.Forms.Label()
+        Me._lblReaderStatus = New System.Windows.Forms.Label()
         Me._picRescanBarcode = New System.Windows.Forms.PictureBox()
         Me._tmrLabelClear = New System.Windows.Forms.Timer()
-        Me._btnWriteTag2 = New System.Windows.Forms.Button()
+        Me._btnWriteTag = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
         'MainMenu1
@@ -97,12 +97,12 @@ Partial Class frmInitContainer
         Me._txtWriteStatus.Size = New System.Drawing.Size(212, 25)
         Me._txtWriteStatus.TabIndex = 3
         '
-        '_lblReaderStatus2
+        '_lblReaderStatus
         '
-        Me._lblReaderStatus2.Location = New System.Drawing.Point(3, 205)
-        Me._lblReaderStatus2.Name = "lblReaderStatus"
-        Me._lblReaderStatus2.Size = New System.Drawing.Size(213, 24)
-        Me._lblReaderStatus2.Text = "Not Connected"
+        Me._lblReaderStatus.Location = New System.Drawing.Point(3, 205)
+        Me._lblReaderStatus.Name = "lblReaderStatus"
+        Me._lblReaderStatus.Size = New System.Drawing.Size(213, 24)
+        Me._lblReaderStatus.Text = "Not Connected"
         '
         '_picRescanBarcode
         '
@@ -114,14 +114,14 @@ Partial Class frmInitContainer
         '
         Me._tmrLabelClear.Interval = 250
         '
-        '_btnWriteTag2
+        '_btnWriteTag
         '
-        Me._btnWriteTag2.Enabled = False
-        Me._btnWriteTag2.Location = New System.Drawing.Point(155, 89)
-        Me._btnWriteTag2.Name = "btnWriteTag"
-        Me._btnWriteTag2.Size = New System.Drawing.Size(61, 24)
-        Me._btnWriteTag2.TabIndex = 7
-        Me._btnWriteTag2.Text = "Start"
+        Me._btnWriteTag.Enabled = False
+        Me._btnWriteTag.Location = New System.Drawing.Point(155, 89)
+        Me._btnWriteTag.Name = "btnWriteTag"
+        Me._btnWriteTag.Size = New System.Drawing.Size(61, 24)
+        Me._btnWriteTag.TabIndex = 7
+        Me._btnWriteTag.Text = "Start"
         '
         'frmInitContainer
         '
@@ -129,9 +129,9 @@ Partial Class frmInitContainer
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
         Me.AutoScroll = True
         Me.ClientSize = New System.Drawing.Size(219, 233)
-        Me.Controls.Add(Me._btnWriteTag2)
+        Me.Controls.Add(Me._btnWriteTag)
         Me.Controls.Add(Me._picRescanBarcode)
-        Me.Controls.Add(Me._lblReaderStatus2)
+        Me.Controls.Add(Me._lblReaderStatus)
         Me.Controls.Add(Me._txtWriteStatus)
         Me.Controls.Add(Me._txtBarcodeValue)
         Me.Controls.Add(Me._picWriteRFIDTag)
@@ -153,10 +153,10 @@ Partial Class frmInitContainer
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents _txtBarcodeValue As System.Windows.Forms.TextBox
     Friend WithEvents _txtWriteStatus As System.Windows.Forms.TextBox
-    Friend WithEvents _lblReaderStatus2 As System.Windows.Forms.Label
+    Friend WithEvents _lblReaderStatus As System.Windows.Forms.Label
     Friend WithEvents _picRescanBarcode As System.Windows.Forms.PictureBox
     Friend WithEvents _tmrLabelClear As System.Windows.Forms.Timer
-    Friend WithEvents _btnWriteTag2 As System.Windows.Forms.Button
+    Friend WithEvents _btnWriteTag As System.Windows.Forms.Button
     Friend WithEvents _mnuConfig As System.Windows.Forms.MenuItem
 End Class
 End Namespace

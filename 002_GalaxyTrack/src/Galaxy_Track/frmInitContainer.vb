@@ -140,7 +140,7 @@ Public Class frmInitContainer
         If Me.m_RFIDReader IsNot Nothing Then
             ' Handlers are removed only after the wait, so events raised during shutdown still
             ' reach this form.
-            Dim i As Boolean = Me.m_RFIDReader.ShutdownWithWait(3000)
+            Me.m_RFIDReader.ShutdownWithWait(3000)
             RemoveHandler Me.m_RFIDReader.ConnectionStatusChanged, AddressOf m_RFIDReader_ConnectionStatusChanged
             RemoveHandler Me.m_RFIDReader.RFIDTagsRead, AddressOf m_RFIDReader_RFIDTagsRead
             RemoveHandler Me.m_RFIDReader.WriteDataResponse, AddressOf m_RFIDReader_WriteTagDataResponse
@@ -153,7 +153,7 @@ Public Class frmInitContainer
         If Me.mValidator.IsControlValid(Me._txtBarcodeValue) Then
             Me.mBarcodeValue = Me._txtBarcodeValue.Text
         End If
-        Me._btnWriteTag2.Enabled = Me.mValidator.AllControlsAreValid
+        Me._btnWriteTag.Enabled = Me.mValidator.AllControlsAreValid
     End Sub
 #Region " Barcode Item Event Handlers"
     ''' <summary>
@@ -164,7 +164,6 @@ Public Class frmInitContainer
     Private Sub cBarcode2_OnScan(ByVal ScanDataCollection As Symbol.Barcode2.ScanDataCollection)
         '
         Dim scanData As Symbol.Barcode2.ScanData = ScanDataCollection.GetFirst
-        Dim errStr As String
         '
         Select Case scanData.Result
             Case Symbol.Barcode2.Results.SUCCESS
@@ -190,12 +189,9 @@ Public Class frmInitContainer
                 Me.BarcodeControl.StopScan()
                 Me.BarcodeControl.StartScan(True)
             Case Else
-            ' see what exception the control threw
-            errStr = "Barcode error " + scanData.Result.ToString
             ' Only a scanner power-off closes the form. Other errors leave the scanner in its
             ' current state.
             If scanData.Result = Symbol.Barcode2.Results.E_SCANNER_POWER_OFF Then
-                Dim result As DialogResult = _
                 MessageBox.Show("An error occured opening the barcode object. Please exit Tag Galaxee and restart your Omnii.", _
                                 "Barcode Error")
                 Me.Close()
@@ -233,9 +229,9 @@ Public Class frmInitContainer
                 Me.BeginInvoke(New LLRPControl.ConnectionStatusChangedDelegate(AddressOf m_RFIDReader_ConnectionStatusChanged), successfulConnection)
             Else
                 If successfulConnection Then
-                    Me._lblReaderStatus2.Text = "LLRP connected"
+                    Me._lblReaderStatus.Text = "LLRP connected"
                 Else
-                    Me._lblReaderStatus2.Text = "LLRP connection failed"
+                    Me._lblReaderStatus.Text = "LLRP connection failed"
                 End If
             End If
         Catch ex As Exception
@@ -272,7 +268,7 @@ Public Class frmInitContainer
     Private Sub m_RFIDReader_StatusChanged(ByVal reader As LLRPControl, ByVal state As LLRPControl.CtrlState)
         Try
             If Me.InvokeRequired Then
-                Dim result As IAsyncResult = Me.BeginInvoke(New LLRPControl.StatusChangeDelegate(AddressOf m_RFIDReader_StatusChanged), reader, state)
+                Me.BeginInvoke(New LLRPControl.StatusChangeDelegate(AddressOf m_RFIDReader_StatusChanged), reader, state)
             Else
                 AppLogger.LogMsg(LogLevel.Information, "Reader status update: " + state.ToString, New Object() {})
                 Select Case state
@@ -300,7 +296,7 @@ Public Class frmInitContainer
             ' Writing is stopped on both success and failure. After a failure the button and menu
             ' stay enabled, so the same barcode can be written again.
             Me.m_RFIDReader.StopWriteTag()
-            Me._btnWriteTag2.Enabled = True
+            Me._btnWriteTag.Enabled = True
             Me._mnuConfig.Enabled = True
             If success Then
                 ' Start again looking for barcode
@@ -310,7 +306,6 @@ Public Class frmInitContainer
                 ' Update database!
                 If (Not Me.m_DBManager.InsertAssociation(Me.mBarcodeValue)) Then
                     ' show warning
-                    Dim result As DialogResult = _
                     MessageBox.Show("Error updating the database." + Chr(10) + "Tag Galaxee will continue, but this error is critical(!) to verify." + Chr(10) + "Please call support.", _
                                     "Database Error", _
                                     MessageBoxButtons.OK, _
@@ -363,7 +358,7 @@ Public Class frmInitContainer
                 Me.mEPCEncoding = Nothing
                 Me.mBarcodeValue = Nothing
                 ' pre validate; shouldn't allow button to be pressed anyways
-                Me._btnWriteTag2.Enabled = False
+                Me._btnWriteTag.Enabled = False
             Case ScanState.Stopped
                 Me.BarcodeControl.StopScan()
                 Me._picRescanBarcode.Visible = True
@@ -371,7 +366,7 @@ Public Class frmInitContainer
                 Me._picScanBarcode.Image = Me.ImageList1.Images(0)
                 Me._picRescanBarcode.Image = Me.ImageList1.Images(1)
                 ' The button is enabled only if the scanned value passed the validator.
-                Me._btnWriteTag2.Enabled = Me.mValidator.AllControlsAreValid
+                Me._btnWriteTag.Enabled = Me.mValidator.AllControlsAreValid
             Case Else
         End Select
     End Sub
@@ -381,18 +376,18 @@ Public Class frmInitContainer
     ''' </summary>
     Private Sub tmrLabelClear_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles _tmrLabelClear.Tick
         Me._tmrLabelClear.Enabled = False
-        Me._lblReaderStatus2.Text = Nothing
+        Me._lblReaderStatus.Text = Nothing
         Me._txtWriteStatus.Text = Nothing
 
     End Sub
 
-    Private Sub btnWriteTag_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _btnWriteTag2.Click
+    Private Sub btnWriteTag_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _btnWriteTag.Click
         ' user pressed write tag button
         Me.mAllowWriteTag = True
-        Me._btnWriteTag2.Enabled = False
+        Me._btnWriteTag.Enabled = False
         Me._mnuConfig.Enabled = False
         Me._txtWriteStatus.Text = Nothing
-        Me._lblReaderStatus2.Text = Nothing
+        Me._lblReaderStatus.Text = Nothing
         ' Write Tag
         CreateEncodingEPC()
 
@@ -408,7 +403,7 @@ Public Class frmInitContainer
     Private Sub mnuConfig_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _mnuConfig.Click
         ' show configuration screen
         Using configForm As New frmConfig
-            Dim result As DialogResult = configForm.ShowDialog()
+            configForm.ShowDialog()
         End Using
     End Sub
     ''' <summary>
@@ -418,14 +413,11 @@ Public Class frmInitContainer
     Private Sub CreateEncodingEPC()
         Dim byteReader As ByteReader
         Dim buffer As Byte()
-        Dim w As UInt16()
+        Dim epcWords As UInt16()
 
         Const maxLen As Integer = 8
         Const filter As UInt16 = 0
         Dim barcode As String
-        Dim len As Integer
-
-        len = Me.mBarcodeValue.Length
 
         ' We are given a barcode value that must be trimmed and padded to the specificed EPC length
         barcode = Me.mBarcodeValue.PadLeft((maxLen * 2), "0"c).Substring(0, (maxLen * 2))
@@ -435,8 +427,8 @@ Public Class frmInitContainer
 
         byteReader = New ByteReader(buffer)
         ' Read out first (maxLen) UInt16 values and convert to EPC
-        w = byteReader.ReadUInt16Array(maxLen)
-        mEPCEncoding = EPCEncodingFactory.Create(maxLen * 2, filter, w)
+        epcWords = byteReader.ReadUInt16Array(maxLen)
+        mEPCEncoding = EPCEncodingFactory.Create(maxLen * 2, filter, epcWords)
 
     End Sub
 End Class

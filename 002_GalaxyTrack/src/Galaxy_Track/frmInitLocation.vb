@@ -32,7 +32,7 @@ Public Class frmInitLocation
 
 #Region " Private Variables "
 
-    Private m_LLRPControl_ As LLRPControl
+    Private m_LLRPControl As LLRPControl
 
     Private m_CurrentState As WriteState = WriteState.None
     Private m_EpcToWrite As EPCEncoding = Nothing
@@ -69,20 +69,20 @@ Public Class frmInitLocation
         ' Both lists are required; closing before setupReaderControl means no reader is started,
         ' and teardownReaderControl skips the Nothing control.
         If Me.m_AllLevel1Locations Is Nothing OrElse m_AllLevel1Locations.Count = 0 Then
-            Dim result As DialogResult = MessageBox.Show("No Site Locations found in database.  Please download system data and try again.", _
-                                                         "Writing Locations Error", _
-                                                         MessageBoxButtons.OK, _
-                                                         MessageBoxIcon.Error, _
-                                                         MessageBoxDefaultButton.Button1)
+            MessageBox.Show("No Site Locations found in database.  Please download system data and try again.", _
+                            "Writing Locations Error", _
+                            MessageBoxButtons.OK, _
+                            MessageBoxIcon.Error, _
+                            MessageBoxDefaultButton.Button1)
 
             Me.Close()
             Exit Sub
         ElseIf Me.m_AllLevel2Locations Is Nothing OrElse m_AllLevel2Locations.Count = 0 Then
-            Dim result As DialogResult = MessageBox.Show("No Truck / Van Locations found in database.  Please download system data and try again.", _
-                                                         "Writing Locations Error", _
-                                                         MessageBoxButtons.OK, _
-                                                         MessageBoxIcon.Error, _
-                                                         MessageBoxDefaultButton.Button1)
+            MessageBox.Show("No Truck / Van Locations found in database.  Please download system data and try again.", _
+                            "Writing Locations Error", _
+                            MessageBoxButtons.OK, _
+                            MessageBoxIcon.Error, _
+                            MessageBoxDefaultButton.Button1)
             Me.Close()
             Exit Sub
         End If
@@ -108,31 +108,31 @@ Public Class frmInitLocation
 #Region " Private Methods "
 
     Private Sub setupReaderControl()
-        If Me.m_LLRPControl_ Is Nothing Then
-            Me.m_LLRPControl_ = New LLRPControl("127.0.0.1")
+        If Me.m_LLRPControl Is Nothing Then
+            Me.m_LLRPControl = New LLRPControl("127.0.0.1")
         End If
 
-        m_LLRPControl_.ClearAntennaConfiguration()
-        m_LLRPControl_.SetAntennaConfiguration(1, SettingsModule.Settings.InitalPower, 100)
+        m_LLRPControl.ClearAntennaConfiguration()
+        m_LLRPControl.SetAntennaConfiguration(1, SettingsModule.Settings.InitalPower, 100)
         'start the control.
 
-        AddHandler Me.m_LLRPControl_.ConnectionStatusChanged, AddressOf Me.OnReaderConnectionStatusChanged
-        AddHandler Me.m_LLRPControl_.RFIDTagsRead, AddressOf Me.OnTagsRead
-        AddHandler Me.m_LLRPControl_.WriteDataResponse, AddressOf Me.OnWriteDataResponse
-        AddHandler Me.m_LLRPControl_.StatusChange, AddressOf Me.OnStateChange
-        Me.m_LLRPControl_.Start()
+        AddHandler Me.m_LLRPControl.ConnectionStatusChanged, AddressOf Me.OnReaderConnectionStatusChanged
+        AddHandler Me.m_LLRPControl.RFIDTagsRead, AddressOf Me.OnTagsRead
+        AddHandler Me.m_LLRPControl.WriteDataResponse, AddressOf Me.OnWriteDataResponse
+        AddHandler Me.m_LLRPControl.StatusChange, AddressOf Me.OnStateChange
+        Me.m_LLRPControl.Start()
     End Sub
 
     Private Sub teardownReaderControl()
-        If Me.m_LLRPControl_ IsNot Nothing Then
+        If Me.m_LLRPControl IsNot Nothing Then
             ' Handlers stay attached until shutdown returns, so events raised while shutting down
             ' are still handled.
-            Me.m_LLRPControl_.ShutdownWithWait(60)
+            Me.m_LLRPControl.ShutdownWithWait(60)
 
-            RemoveHandler Me.m_LLRPControl_.ConnectionStatusChanged, AddressOf Me.OnReaderConnectionStatusChanged
-            RemoveHandler Me.m_LLRPControl_.RFIDTagsRead, AddressOf Me.OnTagsRead
-            RemoveHandler Me.m_LLRPControl_.WriteDataResponse, AddressOf Me.OnWriteDataResponse
-            RemoveHandler Me.m_LLRPControl_.StatusChange, AddressOf Me.OnStateChange
+            RemoveHandler Me.m_LLRPControl.ConnectionStatusChanged, AddressOf Me.OnReaderConnectionStatusChanged
+            RemoveHandler Me.m_LLRPControl.RFIDTagsRead, AddressOf Me.OnTagsRead
+            RemoveHandler Me.m_LLRPControl.WriteDataResponse, AddressOf Me.OnWriteDataResponse
+            RemoveHandler Me.m_LLRPControl.StatusChange, AddressOf Me.OnStateChange
         End If
     End Sub
 
@@ -231,7 +231,7 @@ Public Class frmInitLocation
 
         Me.bWriteLocation = False
 
-        Me.m_LLRPControl_.StopWriteTag()
+        Me.m_LLRPControl.StopWriteTag()
         Me.WriteTagButton.Enabled = True
         Me.ConfigMenuItem.Enabled = True
 
@@ -282,7 +282,7 @@ Public Class frmInitLocation
     ''' repeated Cleared harmless. Clearing first stops an EPC built for the other level from being
     ''' written.
     ''' </summary>
-    Private Sub rdoLevel2Location_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Level1Radio.CheckedChanged, Level2Radio.CheckedChanged
+    Private Sub rdoLevelLocation_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Level1Radio.CheckedChanged, Level2Radio.CheckedChanged
         updateScan(WriteState.Cleared)
 
         If Level2Radio.Checked Then
@@ -309,17 +309,16 @@ Public Class frmInitLocation
 
         ' The antenna is set up again before every write, with the same values as
         ' setupReaderControl.
-        Me.m_LLRPControl_.ClearAntennaConfiguration()
-        Me.m_LLRPControl_.SetAntennaConfiguration(1, SettingsModule.Settings.InitalPower, 100)
+        Me.m_LLRPControl.ClearAntennaConfiguration()
+        Me.m_LLRPControl.SetAntennaConfiguration(1, SettingsModule.Settings.InitalPower, 100)
 
-        Me.m_LLRPControl_.StartWriteTag(1, Desired_EPC_LEN, Me.m_EpcToWrite)
+        Me.m_LLRPControl.StartWriteTag(1, Desired_EPC_LEN, Me.m_EpcToWrite)
     End Sub
 
     Private Sub cboLocations_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LocationsCombo.SelectedIndexChanged
-        Dim selectIndex As Integer = LocationsCombo.SelectedIndex
         ' Items.Clear() in populateLocations leaves no selection, so nothing is built and the
         ' state stays Cleared.
-        If selectIndex = -1 Then
+        If LocationsCombo.SelectedIndex = -1 Then
             Exit Sub
         End If
 
@@ -330,7 +329,6 @@ Public Class frmInitLocation
         ' 10 characters are kept whole, left-padded with null characters. For example, "A1"
         ' becomes "05" plus 8 nulls plus "A1". From 11 to 14 characters only the last 10 are kept,
         ' and longer names keep characters 4 to 13.
-        Dim originalLength As Integer = locationName.Length
         ' Create bytes and biwordreader.
         locationName = locationName.PadLeft(14, ControlChars.NullChar).Substring(2, 12)
         If Me.m_CurrentLevel = CodeHelper.CodeVersion.Level1 Then
@@ -345,16 +343,16 @@ Public Class frmInitLocation
         Dim biwordReaderLocation As ByteReader = New ByteReader(locationNameBytes)
         ' The 6 words take 12 bytes, which the 12 single-byte characters above supply; a name with
         ' multi-byte UTF-8 characters yields more than 12 bytes.
-        Dim tgrLocationId As UInt16() = biwordReaderLocation.ReadUInt16Array(6)
+        Dim locationWords As UInt16() = biwordReaderLocation.ReadUInt16Array(6)
 
-        Me.m_EpcToWrite = EPCEncodingFactory.Create(0, CUShort(0), tgrLocationId)
+        Me.m_EpcToWrite = EPCEncodingFactory.Create(0, CUShort(0), locationWords)
         updateScan(WriteState.Ready)
 
     End Sub
 
     Private Sub mnuConfig_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ConfigMenuItem.Click
         Using fConfig As frmConfig = New frmConfig()
-            Dim result As DialogResult = fConfig.ShowDialog
+            fConfig.ShowDialog()
         End Using
     End Sub
 
@@ -363,13 +361,13 @@ Public Class frmInitLocation
 #Region " State Machine "
 
 
-    Private Sub updateScan(ByVal newInvState As WriteState)
+    Private Sub updateScan(ByVal newState As WriteState)
         ' Repeating the current state does nothing, so callers must set m_EpcToWrite before moving
         ' to Ready.
-        If Me.m_CurrentState = newInvState Then
+        If Me.m_CurrentState = newState Then
             Exit Sub
         End If
-        Me.m_CurrentState = newInvState
+        Me.m_CurrentState = newState
 
         Select Case Me.m_CurrentState
             Case WriteState.Cleared

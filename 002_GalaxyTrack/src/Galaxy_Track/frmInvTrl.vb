@@ -20,7 +20,7 @@ Public Class frmInvTrl
 
     Private dbGT As DBManager
 
-    Private m_CanAddNewTrailer As Boolean = False
+    Private m_CanAddContainers As Boolean = False
 
     Private m_InventoryObj As TrailerInv
 
@@ -29,10 +29,10 @@ Public Class frmInvTrl
     ''' </summary>
     Private m_oContainerList As SortedList(Of String, TrailerInv)
 
-    Private mg_Antennas(AppState.MaxAntennaSupported / 2 - 1) As Boolean
+    Private m_Antennas(AppState.MaxAntennaSupported / 2 - 1) As Boolean
 
 #Region "FormDesignerOverrides"
-    Protected Overloads Overrides Sub OnLoad(ByVal e As System.EventArgs)
+    Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
 
         MyBase.OnLoad(e)
 
@@ -66,7 +66,7 @@ Public Class frmInvTrl
 
         ' The parsed array replaces the declared one. It must have at least MaxAntennaSupported /
         ' 2 entries, because the antenna loops index it up to that bound.
-        mg_Antennas = CodeHelper.ParseBitString(SettingsModule.Settings.AntennaData)
+        m_Antennas = CodeHelper.ParseBitString(SettingsModule.Settings.AntennaData)
 
         m_InventoryObj = New TrailerInv
 
@@ -82,7 +82,7 @@ Public Class frmInvTrl
 
     End Sub
 
-    Protected Overloads Overrides Sub OnClosing(ByVal e As CancelEventArgs)
+    Protected Overrides Sub OnClosing(ByVal e As CancelEventArgs)
 
         MyBase.OnClosing(e)
 
@@ -94,7 +94,7 @@ Public Class frmInvTrl
         ' reads are added to it.
         CloseDriver()
 
-        m_CanAddNewTrailer = True
+        m_CanAddContainers = True
 
         Try
             SaveAllTrailers()
@@ -123,7 +123,7 @@ Public Class frmInvTrl
 
         For iAnt As Integer = 0 To AppState.MaxAntennaSupported / 2 - 1
 
-            If mg_Antennas(iAnt) = True Then
+            If m_Antennas(iAnt) = True Then
                 ' Array index 0 maps to antenna port 1.
                 m_RfidDev.SetAntennaConfiguration(iAnt + 1, SettingsModule.Settings.InventoryPower, AntennaState.enable)
             End If
@@ -148,7 +148,7 @@ Public Class frmInvTrl
         If Not m_RfidDev Is Nothing Then
 
             ' Waits up to 3000 ms for the reader to finish.
-            Dim bLlrpFinished As Boolean = m_RfidDev.ShutdownWithWait(3000)
+            m_RfidDev.ShutdownWithWait(3000)
 
             RemoveHandler m_RfidDev.ConnectionStatusChanged, AddressOf OnDeviceConnectStatusChange
 
@@ -166,7 +166,7 @@ Public Class frmInvTrl
 
             Case TriggerState.Pressed ' Start reading
 
-                m_CanAddNewTrailer = True
+                m_CanAddContainers = True
 
                 _mnuConfig.Enabled = False
 
@@ -177,7 +177,7 @@ Public Class frmInvTrl
 
                 For iAnt As Integer = 0 To AppState.MaxAntennaSupported / 2 - 1
 
-                    If mg_Antennas(iAnt) = True Then
+                    If m_Antennas(iAnt) = True Then
                         m_RfidDev.SetAntennaConfiguration(iAnt + 1, SettingsModule.Settings.InventoryPower, AntennaState.enable)
                     End If
 
@@ -193,7 +193,7 @@ Public Class frmInvTrl
 
                 _lblReaderStatus.BackColor = Color.DarkGreen
 
-                m_CanAddNewTrailer = False
+                m_CanAddContainers = False
 
         End Select
 
@@ -236,7 +236,7 @@ Public Class frmInvTrl
 
                 ' Tags are only added while the trigger is held. Reports after release, or after
                 ' Stop, are dropped.
-                If tagData.Count > 0 AndAlso m_CanAddNewTrailer Then
+                If tagData.Count > 0 AndAlso m_CanAddContainers Then
 
                     SaveContainerId(tagData)
 
@@ -276,8 +276,6 @@ Public Class frmInvTrl
 
         Dim sContainerId As String = Nothing
 
-        Dim sTmp As String = Nothing
-
         Try
             For Each oActivity In tagData
 
@@ -296,9 +294,7 @@ Public Class frmInvTrl
                             ' Only untagged (CodeVersion.None) IDs get here. The first two
                             ' characters are dropped, then leading NUL padding is trimmed, so the
                             ' list key is the remaining text.
-                            sTmp = sContainerId.Substring(2)
-                            Dim c() As Char = {Chr(0)}
-                            sContainerId = sTmp.TrimStart(c)
+                            sContainerId = sContainerId.Substring(2).TrimStart(ControlChars.NullChar)
 
                         Case CodeHelper.CodeVersion.Version0
                             Continue For
@@ -312,8 +308,8 @@ Public Class frmInvTrl
 
                     End Select
 
-                    ' Add the trailer to our collection
-                    AddTrailer(sContainerId, oActivity)
+                    ' Add the container to our collection
+                    AddContainer(sContainerId, oActivity)
 
                 End If ' protocol = 1
 
@@ -325,23 +321,23 @@ Public Class frmInvTrl
 
     End Sub
 
-    Private Sub AddTrailer(ByVal psTrailerNbr As String, ByVal poActivity As LLRPControl.TagActivity)
+    Private Sub AddContainer(ByVal psContainerId As String, ByVal poActivity As LLRPControl.TagActivity)
 
         ' Reads are dropped while CanProcessContainers returns False.
         If m_InventoryObj.CanProcessContainers Then
 
             ' A container is keyed by its ID, so repeat reads while the trigger is held are
             ' ignored and the count only rises on new IDs.
-            If Not m_oContainerList.ContainsKey(psTrailerNbr) Then ' If trailer not in the collection, add it
+            If Not m_oContainerList.ContainsKey(psContainerId) Then ' If container not in the collection, add it
 
                 ' Each entry copies the trailer number, shipment number and date as they stand at
                 ' the first read. Editing the boxes later does not change containers already
                 ' listed.
-                m_oContainerList.Add(psTrailerNbr, New TrailerInv(_txtTrailerNbr.Text, _txtShipmentNbr.Text, psTrailerNbr, _dtpDate.Value))
+                m_oContainerList.Add(psContainerId, New TrailerInv(_txtTrailerNbr.Text, _txtShipmentNbr.Text, psContainerId, _dtpDate.Value))
 
                 _lblCount.Text = m_oContainerList.Count.ToString
 
-                Dim nItemAdded As Integer = Me._lsvTagList.Items.Add(New System.Windows.Forms.ListViewItem(New String() {psTrailerNbr})).Index
+                Me._lsvTagList.Items.Add(New System.Windows.Forms.ListViewItem(New String() {psContainerId}))
 
             End If
 
@@ -355,7 +351,7 @@ Public Class frmInvTrl
 
         _lblReaderStatus.BackColor = Color.DarkGreen
 
-        m_CanAddNewTrailer = False
+        m_CanAddContainers = False
 
         _mnuConfig.Enabled = True
 
@@ -366,7 +362,7 @@ Public Class frmInvTrl
 
             AppLogger.LogMsg(LogLevel.Error, AppState.EnumErrCode.ERR_EXCEPTION, ex.Message)
 
-            Dim oResult = MessageBox.Show("Exception: " & ex.Message, "Close App", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+            MessageBox.Show("Exception: " & ex.Message, "Close App", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 
         End Try
 
@@ -388,7 +384,7 @@ Public Class frmInvTrl
 
         Using f As New frmConfig
 
-            Dim dlgResult As DialogResult = f.ShowDialog
+            f.ShowDialog()
 
         End Using
 
@@ -410,9 +406,7 @@ Public Class frmInvTrl
 
                 ' A False result logs the entry and moves on. An exception ends the loop and
                 ' leaves the remaining entries unsaved.
-                Dim bContainerSaved As Boolean = dbGT.SaveTrailerInventory(oTrailer)
-
-                If bContainerSaved = False Then
+                If Not dbGT.SaveTrailerInventory(oTrailer) Then
 
                     AppLogger.LogMsg(LogLevel.Error, AppState.EnumErrCode.ERR_DB_EXCEPTION, oTrailer.TrailerNbr & " " & oTrailer.ShipmentNbr & " " & oTrailer.ContainerID & " " & oTrailer.InventoryDate.ToShortDateString)
 
@@ -424,7 +418,7 @@ Public Class frmInvTrl
 
             AppLogger.LogMsg(LogLevel.Error, AppState.EnumErrCode.ERR_EXCEPTION, ex.Message)
 
-            Dim oResult = MessageBox.Show("Error saving trailer info: " & ex.Message, "Close App", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+            MessageBox.Show("Error saving trailer info: " & ex.Message, "Close App", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 
         End Try
 

@@ -24,7 +24,7 @@ Public Class frmInventory
     ''' <summary>
     ''' Four entries. Index i is antenna i + 1. OnLoad replaces the array with the parsed setting.
     ''' </summary>
-    Private mAntennaConfig(3) As Boolean
+    Private mAntennaConfig(AppState.MaxAntennaSupported - 1) As Boolean
 
     Public Sub New()
         MyBase.New()
@@ -39,8 +39,7 @@ Public Class frmInventory
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         MyBase.OnLoad(e)
 
-        Dim ReaderWTrigger As New ArrayList
-        mTriggerInventory = New Trigger(TriggerDevice.AvailableTriggers(0))
+        mTriggerInventory = New Trigger(TriggerDevice.AvailableTriggers(TriggerType.Scanner))
 
         ' Returning here skips opening the database and starting the reader, so the form stays up
         ' with no reading.
@@ -132,10 +131,10 @@ Public Class frmInventory
 
         mLLRPControl.ClearAntennaConfiguration()
         'Antenna Setup 
-        For AntCount As Integer = 0 To 3
+        For AntCount As Integer = 0 To AppState.MaxAntennaSupported - 1
             If mAntennaConfig(AntCount) = True Then
                 ' Antenna ids are one-based, so index 0 maps to antenna 1.
-                mLLRPControl.SetAntennaConfiguration(AntCount + 1, SettingsModule.Settings.InventoryPower, 0)
+                mLLRPControl.SetAntennaConfiguration(AntCount + 1, SettingsModule.Settings.InventoryPower, AntennaState.enable)
             End If
         Next
 
@@ -147,7 +146,7 @@ Public Class frmInventory
 
     Private Sub ShutdownLLRPReader()
         If mLLRPControl IsNot Nothing Then
-            Dim shutdownComplete As Boolean = mLLRPControl.ShutdownWithWait(2000)
+            mLLRPControl.ShutdownWithWait(2000)
             ''remove all event handlers from LLRPcontrol Object
             RemoveHandler mLLRPControl.ConnectionStatusChanged, AddressOf Me.CtrlConnection
             ' Handlers are removed after the wait, so events raised during shutdown can still
@@ -171,9 +170,9 @@ Public Class frmInventory
                 'Change the antenna configuration
                 mLLRPControl.ClearAntennaConfiguration()
                 'Antenna Setup 
-                For AntCount As Integer = 0 To 3
+                For AntCount As Integer = 0 To AppState.MaxAntennaSupported - 1
                     If mAntennaConfig(AntCount) = True Then
-                        mLLRPControl.SetAntennaConfiguration(AntCount + 1, SettingsModule.Settings.InventoryPower, 0)
+                        mLLRPControl.SetAntennaConfiguration(AntCount + 1, SettingsModule.Settings.InventoryPower, AntennaState.enable)
                     End If
                 Next
                 mLLRPControl.StartReadTag(0)
@@ -247,25 +246,24 @@ Public Class frmInventory
     End Sub
 
     Private Sub ProcessTagList(ByVal tagList As List(Of LLRPControl.TagActivity))
-        Dim epcBytes As String = Nothing
+        Dim epcText As String = Nothing
         Dim decodeEpc As String = Nothing
-        Dim prevContextStrId As String = Nothing
+        Dim contextStrId As String = Nothing
 
         'Process only the items where the EPCTag.ProtocolControl = 0
         For Each item As LLRPControl.TagActivity In tagList
 
             ' Tags with a nonzero ProtocolControl are skipped entirely.
-            If DirectCast(item.EPCTag, EPCMemory).ProtocolControl = 0 Then
+            If item.EPCTag.ProtocolControl = 0 Then
                 ''Extract the EPC data as a string
-                epcBytes = System.Text.Encoding.UTF8.GetString(DirectCast(item.EPCTag, EPCMemory).GetEPCDataAsBytes(), 0, _
-                                                                 DirectCast(item.EPCTag, EPCMemory).NumWords * 2)
-                Select Case CodeHelper.GetCodeVersion(epcBytes)
+                epcText = System.Text.Encoding.UTF8.GetString(item.EPCTag.GetEPCDataAsBytes(), 0, item.EPCTag.NumWords * 2)
+                Select Case CodeHelper.GetCodeVersion(epcText)
                     Case CodeHelper.CodeVersion.Version2
                         ' Version2 tags are read but ignored.
                         Exit Select
                     Case CodeHelper.CodeVersion.None
                         ''removing leading zero characters
-                        decodeEpc = epcBytes.Substring(11).TrimStart("0"c)
+                        decodeEpc = epcText.Substring(11).TrimStart("0"c)
                         ' Substring(11) throws on a string shorter than eleven characters. The
                         ' exception is caught in CtrlTagActivity, and the rest of that batch is
                         ' lost.
@@ -273,11 +271,11 @@ Public Class frmInventory
                     Case CodeHelper.CodeVersion.Version0, CodeHelper.CodeVersion.Version1
                         ''Parse out the context identifieer which is returned as the first token in the string
                         ' Version 0 names a level 1 location ("L1"), version 1 a level 2 one ("L2").
-                        prevContextStrId = "L" & (CInt(CType(epcBytes(0), String)) + 1)
+                        contextStrId = "L" & (CInt(CType(epcText(0), String)) + 1)
                         ' Everything after the first character, with leading zeros removed,
                         ' becomes the location value.
-                        decodeEpc = epcBytes.Substring(1).TrimStart("0"c)
-                        UpdateLocation(prevContextStrId, decodeEpc)
+                        decodeEpc = epcText.Substring(1).TrimStart("0"c)
+                        UpdateLocation(contextStrId, decodeEpc)
                 End Select
             End If
         Next

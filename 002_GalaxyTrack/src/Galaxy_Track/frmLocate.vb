@@ -8,14 +8,14 @@ Public Class frmLocate
     Private _reader As Symbol.RFID3.RFIDReader
     Private _isLocatingTag As Boolean = False
     Private _tagTimer As System.Threading.Timer
-    Private _previousDistance As Integer = 0
+    Private _beepPeriod As Integer = 0
 
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         MyBase.OnLoad(e)
 
         Dim conn As Boolean = InitReader()
-        Dim audioConnect As Boolean = InitAudio()
+        InitAudio()
         ' Locating needs the reader.
         LocateButton.Enabled = conn
 
@@ -87,7 +87,6 @@ Public Class frmLocate
             _reader.Events.NotifyReaderExceptionEvent = True
 
         Catch e As OperationFailureException
-            Dim err As OperationFailureException = e
         End Try
 
         Return _reader.IsConnected
@@ -137,8 +136,7 @@ Public Class frmLocate
             id = id.Substring(2, 8)
         End If
 
-        ' Length, lpad, fill
-        Dim len As Integer = id.Length, numChars As Integer = 2, fillChar As UShort = 48
+        Dim numChars As Integer = 2
         ' Left-pads with zeros to 16 characters, then keeps the first 16. For example, "1234"
         ' becomes "0000000000001234".
         Dim ret As String = id.PadLeft(numChars * 8, "0"c).Substring(0, numChars * 8)
@@ -168,12 +166,12 @@ Public Class frmLocate
                     ' fires only after a full interval with no location data.
                     Me.TagTimeoutTimer.Enabled = False
                     Dim currentDistance As Int16 = tag.LocationInfo.RelativeDistance
-                    Dim val As Integer = 0
+                    Dim period As Integer = 0
 
                     SignalBar.Value = currentDistance
                     ' Integer division makes the period fall in steps of 2000 ms per 200 units.
                     ' For example, 0–199 gives 20000, 450 gives 16000, and 1900 gives 2000.
-                    val = 20000 - ((currentDistance \ 200) * (20000 \ 10))
+                    period = 20000 - ((currentDistance \ 200) * (20000 \ 10))
 
                     If currentDistance = 0 Then
                         ' A distance of zero stops the beep timer completely.
@@ -181,13 +179,12 @@ Public Class frmLocate
                     Else
                         ' From 2000 upward the formula gives zero or a negative number, so the
                         ' period is held at 1000 ms.
-                        If val < 1000 Then val = 1000
+                        If period < 1000 Then period = 1000
 
-                        ' _previousDistance holds the last period in milliseconds, not a distance,
-                        ' so Change is called only when the period differs.
-                        If _previousDistance <> val Then
-                            _previousDistance = val
-                            _tagTimer.Change(val, val)
+                        ' Change is called only when the period differs from the last one.
+                        If _beepPeriod <> period Then
+                            _beepPeriod = period
+                            _tagTimer.Change(period, period)
                         End If
                     End If
 

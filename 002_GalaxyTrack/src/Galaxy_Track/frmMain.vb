@@ -33,29 +33,25 @@ Public Class frmMain
     Private Sub BtnInventory_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnInventory.Click
         ' Each screen opens modally and is disposed once it closes; its dialog result is not used.
         Using form As New frmInventory()
-            Dim cdr As DialogResult
-            cdr = form.ShowDialog()
+            form.ShowDialog()
         End Using
     End Sub
 
     Private Sub BtnInitContainer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnInitContainer.Click
         Using form As New frmInitContainer()
-            Dim cdr As DialogResult
-            cdr = form.ShowDialog()
+            form.ShowDialog()
         End Using
     End Sub
 
     Private Sub BtnInitLocation_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnInitLocation.Click
         Using form As New frmInitLocation()
-            Dim cdr As DialogResult
-            cdr = form.ShowDialog()
+            form.ShowDialog()
         End Using
     End Sub
 
     Private Sub BtnLocate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnLocate.Click
         Using form As New frmLocate()
-            Dim cdr As DialogResult
-            cdr = form.ShowDialog()
+            form.ShowDialog()
         End Using
     End Sub
 

@@ -8,10 +8,10 @@ Friend Module CodeHelper
     Private Const Version1Pattern As String = "^1 [\x20-\x7E]{28}$" '28 printable characters
     Private Const Version2Pattern As String = "^2 [\x20-\x7E]{28}$" '28 printable characters
 
-    Public Const WildcardChar As Char = "X"c '(2)big 'X'
-    Public Const SeparatorChar As Char = "-"c '(3)dash
+    Public Const FlagOnChar As Char = "X"c 'a True flag: "X---" is antenna 1 alone.
+    Public Const FlagOffChar As Char = "-"c 'a False flag.
     Public Const BitsPerGroup As Integer = 2 'The first two characters.
-    Public Const CaseIndexCount As Integer = 4 'ParseBitString's result: frmInventory reads four entries.
+    Public Const FlagCount As Integer = 4 'ParseBitString's result: frmInventory reads four entries.
 
     Friend Enum CodeVersion As Integer
         None
@@ -30,11 +30,11 @@ Friend Module CodeHelper
         'Init our return value.
         Dim ret As CodeVersion = CodeVersion.None
 
-        If System.Text.RegularExpressions.Regex.IsMatch(code, "^0 [\x20-\x7E]{28}$") = True Then
+        If System.Text.RegularExpressions.Regex.IsMatch(code, Version0Pattern) = True Then
             ret = CodeVersion.Version0
-        ElseIf System.Text.RegularExpressions.Regex.IsMatch(code, "^1 [\x20-\x7E]{28}$") = True Then
+        ElseIf System.Text.RegularExpressions.Regex.IsMatch(code, Version1Pattern) = True Then
             ret = CodeVersion.Version1
-        ElseIf System.Text.RegularExpressions.Regex.IsMatch(code, "^2 [\x20-\x7E]{28}$") = True Then
+        ElseIf System.Text.RegularExpressions.Regex.IsMatch(code, Version2Pattern) = True Then
             ret = CodeVersion.Version2
         End If
 
@@ -48,7 +48,7 @@ Friend Module CodeHelper
     Public Function ToBitString(ByVal bits() As Boolean) As String
         Dim ret As String = ""
         For Each b As Boolean In bits
-            ret &= CType(IIf(b, CChar("X"), CChar("-")), Char)
+            ret &= If(b, FlagOnChar, FlagOffChar)
 
         Next
         Return ret
@@ -56,12 +56,12 @@ Friend Module CodeHelper
 
 
     ''' <summary>
-    ''' The result always has CaseIndexCount entries; any position not read or not X stays False.
+    ''' The result always has FlagCount entries; any position not read or not X stays False.
     ''' </summary>
     Public Function ParseBitString(ByVal bitString As String) As Boolean()
 
         'newly sized array of return values.
-        Dim ret(CaseIndexCount - 1) As Boolean
+        Dim ret(FlagCount - 1) As Boolean
 
         ' The last two characters are never read, so a string under three characters leaves every
         ' flag False.
@@ -69,7 +69,7 @@ Friend Module CodeHelper
             If i >= ret.Length Then
                 Exit For
             Else
-                ret(i) = bitString(i) = "X"c
+                ret(i) = bitString(i) = FlagOnChar
             End If
         Next
         Return ret

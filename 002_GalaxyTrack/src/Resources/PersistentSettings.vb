@@ -9,16 +9,16 @@ Friend NotInheritable Class PersistentSettings
     Public Const EmptyValue As String = Nothing
     Public Const SentinelText As String = "XX"
 
-    Public Const DefaultMargin As Double = 28.0R
-    Public Const DefaultPadding As Double = 18.0R
+    Public Const DefaultWidthRatio As Double = 28.0R
+    Public Const DefaultHeightRatio As Double = 18.0R
     Private _appDataDirectory As String
     Private _settingsFilePath As String
     Private _rootElementName As String
     Private _autoSave As Boolean = True
     Private _userName As String = Nothing
     Private _lastFolder As String = StringResources.GetString(475)
-    Private _widthRatio As Double = DefaultMargin
-    Private _heightRatio As Double = DefaultPadding
+    Private _widthRatio As Double = DefaultWidthRatio
+    Private _heightRatio As Double = DefaultHeightRatio
     ' The reader settings frmConfig edits, kept in a file of their own; first-start defaults.
     Private _readerFilePath As String
     Private _antennaData As String = "X---"
@@ -84,7 +84,7 @@ Friend NotInheritable Class PersistentSettings
         Set(ByVal Value As String)
             If _lastFolder <> Value Then
                 _lastFolder = Value
-                If _autoSave Then Dim saved As Boolean = Save()
+                If _autoSave Then Call Save()
             End If
         End Set
     End Property
@@ -96,7 +96,7 @@ Friend NotInheritable Class PersistentSettings
         Set(ByVal Value As Double)
             If _widthRatio <> Value Then
                 _widthRatio = Value
-                If _autoSave Then Dim saved As Boolean = Save()
+                If _autoSave Then Call Save()
             End If
         End Set
     End Property
@@ -268,9 +268,8 @@ Friend NotInheritable Class PersistentSettings
             Catch ex As Exception
                 _userName = Nothing
                 _lastFolder = StringResources.GetString(475)
-                ' These literals must stay equal to DefaultMargin and DefaultPadding.
-                _widthRatio = 28.0R
-                _heightRatio = 18.0R
+                _widthRatio = DefaultWidthRatio
+                _heightRatio = DefaultHeightRatio
             End Try
             Return True
         Catch ex As Exception
