@@ -113,23 +113,23 @@ Public Class Param
     Public ReadOnly Type As Integer
     Public ReadOnly IsMessage As Boolean
     Private ReadOnly mData As Byte()
-    Private ReadOnly mFields As Integer
+    Private ReadOnly mFieldStart As Integer
     Private ReadOnly mEnd As Integer
 
-    Public Sub New(ByVal Data As Byte(), ByVal Type As Integer, ByVal Fields As Integer, ByVal EndAt As Integer, ByVal IsMessage As Boolean)
+    Public Sub New(ByVal Data As Byte(), ByVal Type As Integer, ByVal FieldStart As Integer, ByVal EndAt As Integer, ByVal IsMessage As Boolean)
         mData = Data
         Me.Type = Type
-        mFields = Fields
+        mFieldStart = FieldStart
         mEnd = EndAt
         Me.IsMessage = IsMessage
     End Sub
 
     Public Function U8(ByVal Offset As Integer) As Integer
-        Return mData(mFields + Offset)
+        Return mData(mFieldStart + Offset)
     End Function
 
     Public Function U16(ByVal Offset As Integer) As Integer
-        Return (CInt(mData(mFields + Offset)) << 8) Or mData(mFields + Offset + 1)
+        Return (CInt(mData(mFieldStart + Offset)) << 8) Or mData(mFieldStart + Offset + 1)
     End Function
 
     Public Function U32(ByVal Offset As Integer) As UInteger
@@ -138,7 +138,7 @@ Public Class Param
 
     Public Function Bytes(ByVal Offset As Integer, ByVal Count As Integer) As Byte()
         Dim Result(Count - 1) As Byte
-        Array.Copy(mData, mFields + Offset, Result, 0, Count)
+        Array.Copy(mData, mFieldStart + Offset, Result, 0, Count)
         Return Result
     End Function
 
@@ -146,7 +146,7 @@ Public Class Param
     ''' The sub-parameters, which follow the fixed fields of this type.
     ''' </summary>
     Public Function Children() As List(Of Param)
-        Return ReadParams(mData, mFields + FixedSize(), mEnd)
+        Return ReadParams(mData, mFieldStart + FixedSize(), mEnd)
     End Function
 
     Public Function Children(ByVal Type As Par) As List(Of Param)

@@ -182,7 +182,7 @@ Namespace Symbol.RFID3
                     Dim Words As UInt16() = Nothing
                     Dim RSSI As SByte = 0
                     For Each Param As Parameter In Report.SubParameters
-                        Select Case CType(Param.Type, ParameterType)
+                        Select Case Param.Type
                             Case ParameterType.EPC_96
                                 Words = DirectCast(Param, EPC96).EPCAsWords
                             Case ParameterType.EPCData
@@ -204,7 +204,7 @@ Namespace Symbol.RFID3
         ''' One step a dBm: -100 dBm or weaker gives 0, 0 dBm or stronger gives 100.
         ''' </summary>
         Private Shared Function RelativeDistance(ByVal PeakRSSI As SByte) As Short
-            Return CShort(Math.Max(0, Math.Min(100, 100 + CInt(PeakRSSI))))
+            Return CShort(Math.Max(0, Math.Min(100, 100 + PeakRSSI)))
         End Function
 
         Private Shared Function SameEPC(ByVal Words As UInt16(), ByVal EPC As Byte()) As Boolean
