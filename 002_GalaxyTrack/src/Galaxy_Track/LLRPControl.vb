@@ -257,7 +257,7 @@ Public Class LLRPControl
 
         Public ReadOnly Property IsValid() As Boolean
             Get
-                Return If(AccessSpec Is Nothing, True, False)
+                Return AccessSpec Is Nothing
             End Get
 
         End Property
@@ -286,7 +286,7 @@ Public Class LLRPControl
         End Sub
 
         Public Sub Disable()
-            Dim b As Boolean = mEnabledEvent.Reset()
+            mEnabledEvent.Reset()
 
         End Sub
 
@@ -404,9 +404,9 @@ Public Class LLRPControl
         ''' when the table has fewer than two entries.
         ''' </summary>
         Public Sub FindClosestRxSensitivity(ByVal LookupRxSensitivity As UInt16, ByRef RxSensitivityIndex As Integer, ByRef RxSensitivity As UInt16)
-            Dim RxSens As UInt16
-            Dim PrevTxSensitivityIndex As UInt16
-            Dim PrevTxSensitivity, TxSensitivity As UInt16
+            Dim RxSensIndex As UInt16
+            Dim PrevRxSensIndex As UInt16
+            Dim PrevRxSens, RxSens As UInt16
 
             RxSensitivityIndex = 0
             RxSensitivity = 0
@@ -415,23 +415,23 @@ Public Class LLRPControl
                 Return
             End If
 
-            PrevTxSensitivityIndex = 0
-            PrevTxSensitivity = 0
+            PrevRxSensIndex = 0
+            PrevRxSens = 0
             For Each kvp As KeyValuePair(Of UInt16, UInt16) In mRxSensitivityAndIndex
-                RxSens = kvp.Value
-                TxSensitivity = kvp.Key
-                If TxSensitivity > LookupRxSensitivity Then
-                    If (LookupRxSensitivity - PrevTxSensitivity) < (TxSensitivity - LookupRxSensitivity) Then
-                        RxSensitivityIndex = PrevTxSensitivityIndex
-                        RxSensitivity = PrevTxSensitivity
+                RxSensIndex = kvp.Value
+                RxSens = kvp.Key
+                If RxSens > LookupRxSensitivity Then
+                    If (LookupRxSensitivity - PrevRxSens) < (RxSens - LookupRxSensitivity) Then
+                        RxSensitivityIndex = PrevRxSensIndex
+                        RxSensitivity = PrevRxSens
                     Else
-                        RxSensitivityIndex = RxSens
-                        RxSensitivity = TxSensitivity
+                        RxSensitivityIndex = RxSensIndex
+                        RxSensitivity = RxSens
                     End If
                     Exit For
                 Else
-                    PrevTxSensitivityIndex = RxSens
-                    PrevTxSensitivity = TxSensitivity
+                    PrevRxSensIndex = RxSensIndex
+                    PrevRxSens = RxSens
                 End If
             Next kvp
 
@@ -679,7 +679,7 @@ Public Class LLRPControl
         End Function
 
         Public Sub SetComplete()
-            Dim b As Boolean = mReadCompleteEvent.Set()
+            mReadCompleteEvent.Set()
         End Sub
 
         Protected mReadCompleteEvent As ManualResetEvent
@@ -757,7 +757,7 @@ Public Class LLRPControl
 
         Public Sub RemoveAccessSpec(ByVal Spec As AccessSpec)
             If Me.ContainsKey(Spec.AccessSpecID) Then
-                Dim br As Boolean = Me.Remove(Spec.AccessSpecID)
+                Me.Remove(Spec.AccessSpecID)
             End If
 
         End Sub
@@ -766,7 +766,7 @@ Public Class LLRPControl
         ''' IDs start at 1001. After UInt32.MaxValue the counter restarts at 1 and returns 2, so 0
         ''' is never handed out.
         ''' </summary>
-        Public Function NexAvailableAccessSpecId() As UInt32
+        Public Function NextAvailableAccessSpecId() As UInt32
             If LastAccessSpecId = UInt32.MaxValue Then
                 LastAccessSpecId = 1UI
 
@@ -842,8 +842,8 @@ Public Class LLRPControl
     Protected Const KILL_PASSWORD As UInt32 = &HDEADC0DEUI
 
 
-    Protected Shared ReadOnly KILL_PASSWORD_ARRAY As UInt16() = New UInt16() {&H0US, &H0US}
-    Protected Shared ReadOnly KILL_PASSWORD_LIST As New List(Of UInt16)(KILL_PASSWORD_ARRAY)
+    Protected Shared ReadOnly ZERO_ACCESS_PASSWORD_ARRAY As UInt16() = New UInt16() {&H0US, &H0US}
+    Protected Shared ReadOnly ZERO_ACCESS_PASSWORD_LIST As New List(Of UInt16)(ZERO_ACCESS_PASSWORD_ARRAY)
 
     ' data from current write tag request
     Protected mWriteTagReq As WriteTagRequest
@@ -944,7 +944,7 @@ Public Class LLRPControl
         End Get
     End Property
 
-    Public ReadOnly Property ModeName() As String
+    Public ReadOnly Property ModelName() As String
         Get
             Select Case mModelNameCode
                 Case 0
@@ -1245,11 +1245,9 @@ Public Class LLRPControl
     ''' must marshal to the UI thread before they touch controls.
     ''' </summary>
     Protected Overrides Sub ThreadMain()
-        Dim ShutdownObjects() As WaitHandle = New WaitHandle() {ShutdownEvent, mEventQueue.WaitDequeue}
         Dim Shutdown As Boolean = False
-        Dim LoopCount As Integer = 0
         Dim NextConnectionCheck As DateTime = Now
-        Dim Connected As Boolean = False
+        Dim WakeUp As Boolean = False
 
         Do
             Try
@@ -1270,19 +1268,19 @@ Public Class LLRPControl
                             HandleEvent(mEventQueue.Dequeue())
                         Loop
 
-                        Connected = False
+                        WakeUp = False
                         ' wait for events while detecting disconnects
                         NextConnectionCheck = Now.AddMilliseconds(mWakeupInterval)
                         Do
-                            ' Connected is True here whenever the wait should end: shutdown was
+                            ' WakeUp is True here whenever the wait should end: shutdown was
                             ' signalled, an event was queued, or the connection check below is
                             ' due. Each pass waits up to 500 ms for shutdown and then up to 500 ms
                             ' for the queue.
-                            Connected = ShutdownEvent.WaitOne(500, False)
-                            If (Not Connected) AndAlso (Not mEventQueue.WaitDequeue.WaitOne(500, False)) Then
-                                Connected = False
+                            WakeUp = ShutdownEvent.WaitOne(500, False)
+                            If (Not WakeUp) AndAlso (Not mEventQueue.WaitDequeue.WaitOne(500, False)) Then
+                                WakeUp = False
                             Else
-                                Connected = True
+                                WakeUp = True
                             End If
 
                             'Check connection
@@ -1290,9 +1288,8 @@ Public Class LLRPControl
                                 ' The link is probed once per mWakeupInterval, 60000 ms by
                                 ' default. A false probe faults the state and disconnects.
                                 ' mLLRPComm is then Nothing, so the next outer pass reconnects.
-                                Connected = True
+                                WakeUp = True
                                 If Not mLLRPComm.GetSupportedVersion(1, 1) Then
-                                    ' Antenna threads are stopped in Disconnect.
                                     SetState(CtrlState.Faulted)
                                     PerformDisconnect()
 
@@ -1300,7 +1297,7 @@ Public Class LLRPControl
 
                             End If
 
-                        Loop While Connected = False
+                        Loop While WakeUp = False
 
                     End If
 
@@ -1336,7 +1333,7 @@ Public Class LLRPControl
         Select Case ce.EventId
             Case CtrlEventId.ReadTag
                 SetState(CtrlState.ReadingTag)
-                Dim b As Boolean = HandleReadTagRequest(TryCast(ce.Data, ReadTagRequest))
+                HandleReadTagRequest(TryCast(ce.Data, ReadTagRequest))
 
             Case CtrlEventId.CancelReadTag
                 SetState(CtrlState.Idle)
@@ -1349,11 +1346,11 @@ Public Class LLRPControl
 
             Case CtrlEventId.KillTag
                 SetState(CtrlState.KillingTag)
-                Dim b As Boolean = HandleKillTagRequest(TryCast(ce.Data, KillTagRequest))
+                HandleKillTagRequest(TryCast(ce.Data, KillTagRequest))
 
             Case CtrlEventId.CancelKillTag
                 SetState(CtrlState.Idle)
-                Dim b As Boolean = HandleCancelKillTagRequest(TryCast(ce.Data, KillTagRequest))
+                HandleCancelKillTagRequest(TryCast(ce.Data, KillTagRequest))
 
             Case CtrlEventId.TagKilled
                 RaiseEvent KillTagResponse(Me, TryCast(ce.Data, EPCEncoding), True, Nothing)
@@ -1364,14 +1361,14 @@ Public Class LLRPControl
 
             Case CtrlEventId.ReadTagStart
                 SetState(CtrlState.Inventory)
-                Dim b As Boolean = HandleReadTagStart()
+                HandleReadTagStart()
 
             Case CtrlEventId.TagsRead
                 RaiseEvent RFIDTagsRead(Me, TryCast(ce.Data, List(Of TagActivity)))
 
 
             Case CtrlEventId.InventoryStop
-                Dim b As Boolean = HandleInventoryStop()
+                HandleInventoryStop()
                 SetState(CtrlState.Idle)
 
             Case CtrlEventId.WriteTagStart
@@ -1381,7 +1378,7 @@ Public Class LLRPControl
             Case CtrlEventId.ReWriteTagStart
 
                 SetState(CtrlState.RewritingTag)
-                Dim b As Boolean = HandleWriteTagRequest(DirectCast(ce.Data, WriteTagRequest))
+                HandleWriteTagRequest(DirectCast(ce.Data, WriteTagRequest))
 
             Case CtrlEventId.TagWritten
                 ' StopWriteTag only queues WriteTagStop. The specs are deleted and the state
@@ -1603,8 +1600,7 @@ Public Class LLRPControl
 
                             Case IdentificationType.MACAddress
                                 mId = String.Format( _
-                                    "MAC Address - {1}", _
-                                      Ident.ReaderID.Count * 4, _
+                                    "MAC Address - {0}", _
                                       ArrayEx.AsString(Of Byte)(Ident.ReaderID.ToArray(), ":", "") _
                                 )
 
@@ -1643,11 +1639,11 @@ Public Class LLRPControl
         Dim Cap As Parameter
         Dim Dev As GeneralDeviceCapabilities
         Dim CapEntry As Parameter
-        Dim TxSensEntry As ReceiveSensitivityTableEntry
+        Dim RxSensEntry As ReceiveSensitivityTableEntry
         Dim Regulatory As RegulatoryCapabilities
-        Dim Cap13 As Parameter
+        Dim RegCap As Parameter
         Dim UHFBand As UHFBandCapabilities
-        Dim UHFBundEntry As Parameter
+        Dim UHFBandEntry As Parameter
         Dim TxPwrEntry As TransmitPowerLevelTableEntry
 
         If mLLRPComm.GetReaderCapabilities(GetReaderCapabilitiesRequestedData.All, Caps) Then
@@ -1664,11 +1660,11 @@ Public Class LLRPControl
 
                         For Each CapEntry In Dev.SubParameters
                             If CapEntry.Type = ParameterType.ReceiveSensitivityTableEntry Then
-                                TxSensEntry = DirectCast(CapEntry, ReceiveSensitivityTableEntry)
+                                RxSensEntry = DirectCast(CapEntry, ReceiveSensitivityTableEntry)
                                 ' Keyed by the sensitivity value. Two table entries with equal
                                 ' values throw ArgumentException, which fails the connect attempt
                                 ' in ThreadMain.
-                                mRxSensitivityList.Add(TxSensEntry.Index, TxSensEntry.ReceiveSensitivityValue)
+                                mRxSensitivityList.Add(RxSensEntry.Index, RxSensEntry.ReceiveSensitivityValue)
 
                             End If
 
@@ -1676,14 +1672,14 @@ Public Class LLRPControl
 
                     Case ParameterType.RegulatoryCapabilities
                         Regulatory = DirectCast(Cap, RegulatoryCapabilities)
-                        For Each Cap13 In Regulatory.SubParameters
+                        For Each RegCap In Regulatory.SubParameters
 
-                            If Cap13.Type = ParameterType.UHFBandCapabilities Then
-                                UHFBand = DirectCast(Cap13, UHFBandCapabilities)
+                            If RegCap.Type = ParameterType.UHFBandCapabilities Then
+                                UHFBand = DirectCast(RegCap, UHFBandCapabilities)
 
-                                For Each UHFBundEntry In UHFBand.SubParameters
-                                    If UHFBundEntry.Type = ParameterType.TransmitPowerLevelTableEntry Then
-                                        TxPwrEntry = DirectCast(UHFBundEntry, TransmitPowerLevelTableEntry)
+                                For Each UHFBandEntry In UHFBand.SubParameters
+                                    If UHFBandEntry.Type = ParameterType.TransmitPowerLevelTableEntry Then
+                                        TxPwrEntry = DirectCast(UHFBandEntry, TransmitPowerLevelTableEntry)
                                         ' Power entries come from the UHF band capabilities under
                                         ' RegulatoryCapabilities, not from the device
                                         ' capabilities.
@@ -1691,11 +1687,11 @@ Public Class LLRPControl
 
                                     End If
 
-                                Next UHFBundEntry
+                                Next UHFBandEntry
 
                             End If
 
-                        Next Cap13
+                        Next RegCap
 
                 End Select
 
@@ -1734,24 +1730,24 @@ Public Class LLRPControl
         Dim rsp As Message = Nothing
         Dim errMsg As ERROR_MESSAGE = Nothing
         Dim Spec As SET_READER_CONFIG
-        Dim termSpecPara As ReaderEventNotificationSpec = New ReaderEventNotificationSpec()
+        Dim NotificationSpec As ReaderEventNotificationSpec = New ReaderEventNotificationSpec()
 
-        termSpecPara.EventNotificationState.Add(New EventNotificationState(NotificationEventType.HoppingEvent, False))
+        NotificationSpec.EventNotificationState.Add(New EventNotificationState(NotificationEventType.HoppingEvent, False))
 
-        termSpecPara.EventNotificationState.Add(New EventNotificationState(NotificationEventType.GPIEvent, False))
+        NotificationSpec.EventNotificationState.Add(New EventNotificationState(NotificationEventType.GPIEvent, False))
 
-        termSpecPara.EventNotificationState.Add(New EventNotificationState(NotificationEventType.ReportBufferFillWarning, False))
+        NotificationSpec.EventNotificationState.Add(New EventNotificationState(NotificationEventType.ReportBufferFillWarning, False))
 
-        termSpecPara.EventNotificationState.Add(New EventNotificationState(NotificationEventType.ReaderEventNotificationSpec, False))
+        NotificationSpec.EventNotificationState.Add(New EventNotificationState(NotificationEventType.ReaderExceptionEvent, False))
 
-        termSpecPara.EventNotificationState.Add(New EventNotificationState(NotificationEventType.AntennaEvent, False))
+        NotificationSpec.EventNotificationState.Add(New EventNotificationState(NotificationEventType.AntennaEvent, False))
         ' The default 30 dBm is snapped to the nearest table entry. With fewer than two entries
         ' the index is 0.
         Dim TxPowerIndex As UInt16 = mTxPowerList.GetTxPowerIndex(mTxPower_dBm)
-        Dim rxSentivityIdx As UInt16 = mRxSensitivityList.GetRxSensitivityIndex(mRxSensitivity_dBm)
+        Dim RxSensitivityIndex As UInt16 = mRxSensitivityList.GetRxSensitivityIndex(mRxSensitivity_dBm)
 
         Dim antenna As New AntennaConfiguration(0)
-        antenna.RFReceiver.Add(New RFReceiver(rxSentivityIdx))
+        antenna.RFReceiver.Add(New RFReceiver(RxSensitivityIndex))
         antenna.RFTransmitter.Add(New RFTransmitter(5, 1, TxPowerIndex))
 
         Dim c1g2 As New C1G2InventoryCommand(False)
@@ -1761,11 +1757,11 @@ Public Class LLRPControl
         antenna.AirProtocolInventoryCommandSettings.Add(c1g2)
 
         Spec = New SET_READER_CONFIG(123, False)
-        Spec.SubParameters.Add(termSpecPara)
+        Spec.SubParameters.Add(NotificationSpec)
         Spec.SubParameters.Add(antenna)
 
-        ' The sent flag is not checked. The outcome is decided only from rsp and errMsg.
-        Dim sent As Boolean = mLLRPComm.SendMessage(Of Message)(Spec, rsp, errMsg)
+        ' The send result is not checked. The outcome is decided only from rsp and errMsg.
+        mLLRPComm.SendMessage(Of Message)(Spec, rsp, errMsg)
         ok = False
 
         If rsp IsNot Nothing Then
@@ -2132,25 +2128,25 @@ Public Class LLRPControl
 
         ' The match length is the EPC bit count plus 16. For a 96-bit EPC this gives 112 bits, and
         ' the mask below becomes 14 bytes of FF.
-        Dim targetMask As UInt16 = CUShort(TagToEncode.NumBits + 16)
+        Dim MaskBitCount As UInt16 = CUShort(TagToEncode.NumBits + 16)
         ' The / operator divides in floating point. NumBits must be a multiple of 8, or the array
         ' bound is rounded. For example, 112 / 8 - 1 gives bound 13, which is 14 bytes.
-        Dim byteMask As Byte() = New [Byte]((targetMask / 8) - 1) {}
+        Dim byteMask As Byte() = New [Byte]((MaskBitCount / 8) - 1) {}
         For I As Integer = 0 To byteMask.Length - 1
             byteMask(I) = &HFF
         Next I
 
-        C1G2TagSpecPara.SubParameters.Add(New C1G2TargetTag(C1G2MemoryBank.PC__EPC_bits, False, &H20, targetMask, byteMask, targetMask, TagToEncode.GetFullDataAsBytes()))
+        C1G2TagSpecPara.SubParameters.Add(New C1G2TargetTag(C1G2MemoryBank.PC__EPC_bits, False, &H20, MaskBitCount, byteMask, MaskBitCount, TagToEncode.GetFullDataAsBytes()))
 
         TagWriteAccessCmd = New AccessCommand()
 
         TagWriteAccessCmd.SubParameters.Add(C1G2TagSpecPara)
 
-        Dim DataReadToWrite As List(Of UInt16) = New List(Of UInt16)(TagDataToWrite.GetFullData())
+        Dim DataToWrite As List(Of UInt16) = New List(Of UInt16)(TagDataToWrite.GetFullData())
 
         ' Writes the full data starting at word pointer 2 of the EPC bank. HandleWriteTagResponse
         ' expects NumWordsWritten to equal NumWords plus 2 for this write.
-        TagWriteAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.PC__EPC_bits, 2, DataReadToWrite))
+        TagWriteAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.PC__EPC_bits, 2, DataToWrite))
 
         ' Access report spec to indicate when to send read data reports to client
         ARS = New AccessReportSpec(AccessReportTriggerType.Whenever_AccessSpec_is_complete)
@@ -2181,9 +2177,9 @@ Public Class LLRPControl
 
         ' Unlike the plain write, this writes only a subset of the EPC words, also at word pointer
         ' 2.
-        Dim DataReadToWrite As List(Of UInt16) = New List(Of UInt16)(ArrayEx.GetSubset(Of UInt16)(TagDataToWrite.GetEPCData(), 2, 15))
+        Dim DataToWrite As List(Of UInt16) = New List(Of UInt16)(ArrayEx.GetSubset(Of UInt16)(TagDataToWrite.GetEPCData(), 2, 15))
 
-        TagWriteAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.PC__EPC_bits, 2, DataReadToWrite))
+        TagWriteAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.PC__EPC_bits, 2, DataToWrite))
 
         ' Access report spec to indicate when to send read data reports to client
         ARS = New AccessReportSpec(AccessReportTriggerType.Whenever_AccessSpec_is_complete)
@@ -2211,7 +2207,7 @@ Public Class LLRPControl
         TagKillAccessCmd.SubParameters.Add(C1G2TagSpecPara)
         ' The order matters. The reserved-bank write runs before the kill in the same access
         ' command, and HandleKillTagResponse checks the write result before the kill result.
-        TagKillAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.Reserved, 2, KILL_PASSWORD_LIST))
+        TagKillAccessCmd.SubParameters.Add(New C1G2Write(&H23, CUInt(0), C1G2MemoryBank.Reserved, 2, ZERO_ACCESS_PASSWORD_LIST))
         TagKillAccessCmd.SubParameters.Add(New C1G2Kill(&H27, KILL_PASSWORD))
 
         ' Access report spec to indicate when to send read data reports to client
@@ -2255,7 +2251,6 @@ Public Class LLRPControl
             Dim KillOpResult As C1G2KillOpSpecResult = Nothing
             Dim TagActivityList As New List(Of TagActivity)
 
-            'Check Read Tag Started
             If TRDList.Count = 0 AndAlso mCurrentState = CtrlState.KillingTag Then
                 ' An empty report while KillingTag goes through the kill response path. That path
                 ' queues TagKillFailed "No tag found" and then CancelKillTag, which returns the
@@ -2279,7 +2274,7 @@ Public Class LLRPControl
 
                 ' parse TagReportData
                 For Each Param As Parameter In TagReportData.SubParameters
-                    Select Case CType(Param.Type, ParameterType)
+                    Select Case Param.Type
 
                         Case ParameterType.EPC_96
                             EPCWords = DirectCast(Param, EPC96).EPCAsWords
@@ -2396,8 +2391,8 @@ Public Class LLRPControl
         ElseIf TagList.Count > 1 Then
             mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.TagWriteFailed, "More than one tag found"))
         Else
-            Dim b As Boolean = DeleteAllSpecs()
-            Dim ToRead As EPCEncoding = TagList(0).EPCTag
+            DeleteAllSpecs()
+            Dim TargetTag As EPCEncoding = TagList(0).EPCTag
 
             ' The first phase used a fixed 1000 ms round. This phase runs for the caller's
             ' Timeout_ms and carries the access spec.
@@ -2406,20 +2401,20 @@ Public Class LLRPControl
             ' write tag
 
             If mWriteTagReq.ReWrite Then
-                mAccessSpec = BuildTagReWriteAccessSpec(ToRead, mWriteTagReq.TagData, 0, mWriteTagReq.AntennaId, mROSpec.ROSpecID)
+                mAccessSpec = BuildTagReWriteAccessSpec(TargetTag, mWriteTagReq.TagData, 0, mWriteTagReq.AntennaId, mROSpec.ROSpecID)
             Else
-                mAccessSpec = BuildTagWriteAccessSpec(ToRead, mWriteTagReq.TagData, 0, mWriteTagReq.AntennaId, mROSpec.ROSpecID)
+                mAccessSpec = BuildTagWriteAccessSpec(TargetTag, mWriteTagReq.TagData, 0, mWriteTagReq.AntennaId, mROSpec.ROSpecID)
             End If
 
             ' The access spec names mROSpec.ROSpecID, so the ROSpec is added first. The access
             ' spec is enabled before the ROSpec starts so that it is active during the inventory
             ' round.
             mLLRPComm.AddROSpec(mROSpec)
-            Dim b2 As Boolean = mLLRPComm.AddAccessSpec(mAccessSpec)
+            mLLRPComm.AddAccessSpec(mAccessSpec)
 
-            Dim b3 As Boolean = mLLRPComm.EnableAccessSpec(mAccessSpec.AccessSpecID)
-            Dim b4 As Boolean = mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
-            Dim b6 As Boolean = mLLRPComm.StartROSpec(mROSpec.ROSpecID)
+            mLLRPComm.EnableAccessSpec(mAccessSpec.AccessSpecID)
+            mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
+            mLLRPComm.StartROSpec(mROSpec.ROSpecID)
 
         End If
 
@@ -2431,10 +2426,7 @@ Public Class LLRPControl
     ''' </summary>
     Protected Sub HandleWriteTagResponse(ByVal EPCTag As EPCEncoding, ByVal WriteResult As C1G2WriteOpSpecResult)
         If WriteResult.Result = C1G2WriteOpResult.Write_Success Then
-            Dim TagToWrite As EPCEncoding
-
-            TagToWrite = Nothing
-            TagToWrite = mWriteTagReq.TagData
+            Dim TagToWrite As EPCEncoding = mWriteTagReq.TagData
 
             If WriteResult.NumWordsWritten = mCorrectNumWordsToWrite Then
                 ' stop write tag and all access specs
@@ -2476,18 +2468,17 @@ Public Class LLRPControl
         ' save data for this request
         mWriteTagReq = New WriteTagRequest(WTR)
         ' The expected word count is the data's NumWords plus 2; for example, 6 EPC words expect 8
-        ' words written. TagData must convert to EPCMemory here, or CType throws and ThreadMain
-        ' faults the state.
-        mCorrectNumWordsToWrite = CUShort(CType(WTR.TagData, EPCMemory).NumWords + 2)
+        ' words written. A Nothing TagData throws here and ThreadMain faults the state.
+        mCorrectNumWordsToWrite = CUShort(WTR.TagData.NumWords + 2)
 
         ' Configure RO Spec
         mROSpec = BuildROSpec(1000, False)
 
         ' create rospec
-        Dim b As Boolean = mLLRPComm.AddROSpec(mROSpec)
+        mLLRPComm.AddROSpec(mROSpec)
 
         ' enable ro spec
-        Dim b1 As Boolean = mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
+        mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
 
         ' start ro spec
         Return mLLRPComm.StartROSpec(mROSpec.ROSpecID)
@@ -2524,14 +2515,14 @@ Public Class LLRPControl
     Protected Function HandleReadTagRequest(ByVal ReadTagReq As ReadTagRequest) As Boolean
 
         ' delete all access and roSpecs
-        Dim ok As Boolean = DeleteAllSpecs()
+        DeleteAllSpecs()
 
         ' Use DurationTime_ms for the InventoryParameterSpec.AISpec.AISpecStopTrigger.UInt32 DurationTime_ms parameter
         mROSpec = BuildROSpec(ReadTagReq.DurationTime_ms, False)
 
-        Dim a As Boolean = mLLRPComm.AddROSpec(mROSpec)
+        mLLRPComm.AddROSpec(mROSpec)
 
-        Dim b As Boolean = mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
+        mLLRPComm.EnableROSpec(mROSpec.ROSpecID)
 
         Return mLLRPComm.StartROSpec(mROSpec.ROSpecID)
 
@@ -2558,7 +2549,7 @@ Public Class LLRPControl
 
     End Sub
     Protected Sub HandleRecodeTagStop()
-        Dim b As Boolean = DeleteAllSpecs()
+        DeleteAllSpecs()
         mWriteTagStopped.Set()
     End Sub
 
