@@ -66,8 +66,7 @@ Namespace RFID.EPCglobal.LLRP
     End Enum
 
     ''' <summary>
-    ''' EventNotificationState's event types. ReaderEventNotificationSpec is the name the callers
-    ''' use for the reader exception event.
+    ''' EventNotificationState's event types.
     ''' </summary>
     Public Enum NotificationEventType As UInt16
         HoppingEvent = 0
@@ -79,7 +78,6 @@ Namespace RFID.EPCglobal.LLRP
         AISpecEvent = 6
         AISpecEventWithDetails = 7
         AntennaEvent = 8
-        ReaderEventNotificationSpec = ReaderExceptionEvent
     End Enum
 
     Public Enum ROSpecState As Byte
